@@ -1,0 +1,8 @@
+Imports MonitorGlobals
+Imports StatusMonitor.Support
+Imports StatusMonitor.Contracts
+
+
+Partial Friend Class SettingsWindow
+
+End Class
