@@ -18,3 +18,12 @@ Public Class SystemMatchException
       MyBase.New(msgStr)
    End Sub
 End Class
+
+<System.Runtime.Serialization.DataContract(Namespace:="Nortavio/StatusMonitor")>
+Public Class CallbackChannelException
+   Inherits MonitorException
+
+   Public Sub New(msgStr As String)
+      MyBase.New(msgStr)
+   End Sub
+End Class

@@ -110,6 +110,23 @@ End Class
 #Region "Common Message Contracts"
 
 ''' <summary>
+''' The file name travels as a header; the response carries the checksum as a header and the
+''' stream as its only body member.
+''' </summary>
+<MessageContract()>
+Public Class DownloadRequest
+    <MessageHeader([Namespace]:="Nortavio/StatusMonitor", MustUnderstand:=True)>
+    Public Property FileName As String = ""
+End Class
+<MessageContract()>
+Public Class DownloadResponse
+    <MessageHeader([Namespace]:="Nortavio/StatusMonitor", MustUnderstand:=True)>
+    Public Property CheckSum As String = ""
+    <MessageBodyMember([Namespace]:="Nortavio/StatusMonitor", Order:=1)>
+    Public Property DataStream As Stream
+End Class
+
+''' <summary>
 ''' File name and checksum travel as SOAP headers so the stream can be the only body member, as WCF
 ''' streaming requires. MustUnderstand makes a receiver that ignores them fault.
 ''' </summary>

@@ -37,3 +37,12 @@ Public Class TestMultiResult
    <DataMember> Public Property Items As New List(Of ResultParams)()
 
 End Class
+
+<DataContract(Namespace:="Nortavio/StatusMonitor")>
+Public Class CountStateResult
+   Inherits StateResult
+
+   'Accessors: Get/Set
+   <DataMember> Public Property Count As Integer = 0
+
+End Class

@@ -5,6 +5,16 @@ Imports System.ServiceModel
 Imports System.Runtime.CompilerServices
 
 <System.Runtime.Serialization.DataContractAttribute(Namespace:="Nortavio/StatusMonitor")> _
+Public Class DetailsItem
+    Implements System.Runtime.Serialization.IExtensibleDataObject
+
+    Public Property ExtensionData() As ExtensionDataObject Implements System.Runtime.Serialization.IExtensibleDataObject.ExtensionData
+
+    <DataMember()> _
+    Public Property DisplayID As Integer = 0
+End Class
+
+<System.Runtime.Serialization.DataContractAttribute(Namespace:="Nortavio/StatusMonitor")> _
 Public Class ExtSuperItem
     Inherits DetailsItem
 
