@@ -23,4 +23,35 @@ Public Module Common
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Reads one of the custom headers (Support.CustomHeaders) of the current service request;
+    ''' empty when the request does not carry it.
+    ''' </summary>
+    Public Function GetClientHeader(ByVal Name As String) As String
+        Try
+            Dim Headers = System.ServiceModel.OperationContext.Current.IncomingMessageHeaders
+            Dim Index As Integer = Headers.FindHeader(Name, Support.CustomHeaders.NAME_SPACE)
+            If Index >= 0 Then Return Headers.GetHeader(Of String)(Index)
+        Catch ex As Exception
+            Trace.WriteLine(ex.ToString)
+        End Try
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Local clients come over named pipes; any other scheme is a remote connection.
+    ''' </summary>
+    Public Function IsRemote(ByVal Scheme As String) As Boolean
+        Return Not String.Equals(Scheme, Uri.UriSchemeNetPipe, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    Public Function IsLocalRequest() As Boolean
+        Try
+            Return Not IsRemote(System.ServiceModel.OperationContext.Current.Channel.LocalAddress.Uri.Scheme)
+        Catch ex As Exception
+            Trace.WriteLine(ex.ToString)
+            Return False
+        End Try
+    End Function
+
 End Module

@@ -1,6 +1,6 @@
 Imports Settings = StatusMonitor.Settings
 Imports Contracts = StatusMonitor.Contracts
-Imports Enums = StatusMonitorGlobals.Enums
+Imports Enums = StatusMonitor.Enums
 
 Namespace Converters
     ''' <summary>

@@ -24,6 +24,11 @@ Public Class ExtSuperItem
     Failure = 2
     Intermittent = 3
     NotRecognized = 4
+    ' The same values under the names the service uses
+    Off = NotUsed
+    Good = Normal
+    Down = Failure
+    Active = Intermittent
   End Enum
 
 #Region "Public Properties"

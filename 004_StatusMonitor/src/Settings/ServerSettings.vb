@@ -173,7 +173,7 @@ Public Class ServerSettings
 	''' Recreates missing sub collections with defaults, then lets each one replace its invalid
 	''' values from params. Secure and Network are validated without params.
 	''' </summary>
-	Public Sub Validate(params As Service.ServerParams)
+	Public Sub Validate(params As ServerParams)
 		Try
 			'Ensure that all sub collections exist before attempting validation
 			If (Me.Ctrl Is Nothing) Then Me.Ctrl = New ControlSettings

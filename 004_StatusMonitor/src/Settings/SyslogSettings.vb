@@ -194,7 +194,7 @@ Public Class SyslogSettings
 		End Try
 	End Function
 
-	Public Sub Validate(params As Service.ServerParams)
+	Public Sub Validate(params As ServerParams)
 		Dim l_Index As Integer
 
 		Try

@@ -120,7 +120,7 @@ Public Class VAlertSettings
 		Return Me.Clone()
 	End Function
 
-	Public Sub Validate(params As Service.ServerParams)
+	Public Sub Validate(params As ServerParams)
 		' Validation can only turn Enabled off: server name, token and at least one channel are
 		' all required.
 		Try

@@ -16,11 +16,11 @@ Public Class TrackTest
     Private Const STATE_STRING_CAPACITY As Integer = 500
     Private Const DATA_OFFSET As Integer = 0
     ''' <summary>
-    ''' Buffer layout is [data hash][state hash], each HASH_SZ_BYTES long, making the buffer 2 *
-    ''' HASH_SZ_BYTES.
+    ''' Buffer layout is [data hash][state hash], each HASH_SIZE long, making the buffer 2 *
+    ''' HASH_SIZE.
     ''' </summary>
-    Private Const STATE_OFFSET As Integer = DATA_OFFSET + HASH_SZ_BYTES
-    Private Const NUM_WORK_BYTES As Integer = STATE_OFFSET + HASH_SZ_BYTES
+    Private Const STATE_OFFSET As Integer = DATA_OFFSET + HASH_SIZE
+    Private Const NUM_WORK_BYTES As Integer = STATE_OFFSET + HASH_SIZE
 
     Private m_WorkBytes() As Byte = New Byte(NUM_WORK_BYTES - 1) {}
     Private m_HashBytes() As Byte = Nothing
@@ -281,7 +281,7 @@ Public Class TrackTest
     End Sub
 
     ''' <summary>
-    ''' Overwrites only the HASH_SZ_BYTES slot at OffSet; the other slot keeps its value.
+    ''' Overwrites only the HASH_SIZE slot at OffSet; the other slot keeps its value.
     ''' </summary>
     Private Sub UpdateWorkBytes(WorkStr As String, OffSet As Integer)
         Dim Updated As Boolean
@@ -295,8 +295,8 @@ Public Class TrackTest
                 If (Hash IsNot Nothing) Then
                     ' A hash of any other length would overrun or underfill the slot, so it is
                     ' treated as a failure.
-                    If (Hash.Length = HASH_SZ_BYTES) Then
-                        Array.Copy(Hash, 0, m_WorkBytes, OffSet, HASH_SZ_BYTES)
+                    If (Hash.Length = HASH_SIZE) Then
+                        Array.Copy(Hash, 0, m_WorkBytes, OffSet, HASH_SIZE)
                         Updated = True
                     End If
                 End If
@@ -307,7 +307,7 @@ Public Class TrackTest
             ' On empty input, an exception or a bad hash the slot is zeroed so a stale hash from
             ' an earlier item cannot survive.
             If (Updated = False) Then
-                Array.Clear(m_WorkBytes, OffSet, HASH_SZ_BYTES)
+                Array.Clear(m_WorkBytes, OffSet, HASH_SIZE)
             End If
         End Try
 
@@ -320,7 +320,7 @@ Public Class TrackTest
         Dim RtnValue As Boolean = False
         Try
             If (m_HashBytes IsNot Nothing) Then
-                If (m_HashBytes.Length = HASH_SZ_BYTES) Then
+                If (m_HashBytes.Length = HASH_SIZE) Then
                     RtnValue = True
                 End If
             End If
