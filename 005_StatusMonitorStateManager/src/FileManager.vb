@@ -155,7 +155,7 @@ Friend Class FileManager
             ' The row loop and the final OK conversion only run while the result still equals
             ' ReadResults.Success, so this start value has to match it. The result becomes OK
             ' only after the whole file was read.
-            ReadImportFile = 0
+            ReadImportFile = ReadResults.Success
             ItemList = New List(Of TestServer)
             If Not IO.File.Exists(FileName) Then
                 'File doesn't exist

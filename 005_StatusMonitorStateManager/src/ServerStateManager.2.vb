@@ -15,7 +15,7 @@ Partial Public Class ServerStateManager : Implements IDisposable
                 If disposing Then
                     Me.m_NetworkReady = False
                     ' Unhook the static network events so they no longer reach this instance.
-                    RemoveHandler NetworkChange.NetworkAddressChanged, New NetworkAddressChangedEventHandler(AddressOf NetAddressChangedCallback)
+                    RemoveHandler NetworkChange.NetworkAddressChanged, New System.Net.NetworkInformation.NetworkAddressChangedEventHandler(AddressOf NetAddressChangedCallback)
                     RemoveHandler NetworkChange.NetworkAvailabilityChanged, New NetworkAvailabilityChangedEventHandler(AddressOf NetAvailChangedCallback)
                     If Me.m_ServerState IsNot Nothing Then
                         RemoveHandler Me.m_ServerState.UnknownCountToZero, New ServerState.UnknownCountToZeroEventHandler(AddressOf Me.HandleUnknownCountToZero)

@@ -697,7 +697,7 @@ Partial Public Class ServerStateManager
 					End If
 					If ((MergeFailed = False) AndAlso
 						 (SettingVals.MQTT.CheckForMergePassword(args.MQTT) = False)) Then
-						MergeFailed = False
+						MergeFailed = True
 					End If
 
 					If (MergeFailed = False) Then

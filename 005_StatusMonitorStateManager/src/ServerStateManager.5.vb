@@ -29,7 +29,7 @@ Partial Public Class ServerStateManager
         Dim ItemID As String
         Dim Item As TestServer
         Dim Status As TestStates
-        Dim Result As ResultCodes
+        Dim Result As TestResults
         Dim ProcessWork As Boolean
         Dim NeedProcess As Boolean
         Dim NeedHeartbeatID As Boolean

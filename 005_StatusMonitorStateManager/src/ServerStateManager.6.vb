@@ -448,7 +448,7 @@ Partial Public Class ServerStateManager
 
                             '  *** CANNOT backup folder because it will contain the
                             '      backup file name and contents!!!
-                            BType = If(SaveFile, BackupTypes.Upgrade, BackupTypes.FileBackup)
+                            BType = If(SaveFile, BackupTypes.Upgrade, BackupTypes.File)
                             ' The backup copies DataFile, so it must run before
                             ' SaveItemsToWorkingFile overwrites that file. A failed backup blocks
                             ' the load only when a save would follow it.
