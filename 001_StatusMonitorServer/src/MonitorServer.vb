@@ -56,7 +56,7 @@ Imports System.ServiceModel
         Dim RetVal As MonitorContracts.ConnectParams = Nothing
         Dim TrackState As MonitorTrackers.TrackParams = Nothing
 
-        RetVal = New MonitorContracts.ConnectParams(MonitorContracts.ResultCodes.None)
+        RetVal = New MonitorContracts.ConnectParams(MonitorContracts.ConnectParams.ResultCodes.None)
         RetVal.ServiceVersion = m_State.ToolVersion
         ' Connect compares against these 8s. A ContractVersion below 8 is rejected, and a
         ' TrackVersion below ServiceState.Version gets IncorrectTrackVersion. Keep these
@@ -164,10 +164,10 @@ Imports System.ServiceModel
             ' Clients below contract 8 are rejected before any access check runs. This minimum
             ' matches ContractVersion in InitConnectParams.
             If ContractVersion < 8 Then
-                RetVal.ResultCode = MonitorContracts.ResultCodes.InvalidContractVersion
+                RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.InvalidContractVersion
             ElseIf TrackVersion < RetVal.ServiceState.Version Then
                 'Contract Version must be the same before sending back Test Items
-                RetVal.ResultCode = MonitorContracts.ResultCodes.IncorrectTrackVersion
+                RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.IncorrectTrackVersion
             Else
                 ' Only remote callers go through the AllowRemote and password checks. A local
                 ' caller reaches registration with ResultCode still None.
@@ -177,14 +177,14 @@ Imports System.ServiceModel
                 'Check for permission to make a remote connection
                 If Not IsLocal Then
                     If Not AccessInfo.AllowRemote Then
-                        RetVal.ResultCode = MonitorContracts.ResultCodes.RemoteDenied
+                        RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.RemoteDenied
                     ElseIf Not IsValidPassword Then
-                        RetVal.ResultCode = MonitorContracts.ResultCodes.InvalidPassword
+                        RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.InvalidPassword
                     End If
                 End If
 
                 'Get and register the client callback channel if everything is ok
-                If RetVal.ResultCode = MonitorContracts.ResultCodes.None Then
+                If RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.None Then
                     ClientID = Common.GetClientHeader("ClientID")
                     If Not String.IsNullOrWhiteSpace(ClientID) Then
                         Dim CallbackChannel As MonitorContracts.IMonitorEvents
@@ -198,7 +198,7 @@ Imports System.ServiceModel
                                     'Check if it is still open
                                     If CType(m_Clients(ClientID), ServiceModel.ICommunicationObject).State = ServiceModel.CommunicationState.Opened Then
                                         'This is ok.  Just set result code to indicate we are connected
-                                        RetVal.ResultCode = MonitorContracts.ResultCodes.Success
+                                        RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.Success
                                     ElseIf RemoveCallbackChannel(ClientID) Then     'Try to remove the bad/old channel
                                         AddedChannel = True
                                     End If
@@ -211,7 +211,7 @@ Imports System.ServiceModel
                                     ' thread.
                                     CallbackChannel = OperationContext.Current.GetCallbackChannel(Of MonitorContracts.IMonitorEvents)()
                                     m_Clients.Add(ClientID, CallbackChannel)
-                                    RetVal.ResultCode = MonitorContracts.ResultCodes.Success
+                                    RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.Success
                                     AddedChannel = True
                                 End If
                             Catch ex As Exception
@@ -227,7 +227,7 @@ Imports System.ServiceModel
                             End Try
                         End SyncLock
 
-                        If RetVal.ResultCode = MonitorContracts.ResultCodes.Success Then
+                        If RetVal.ResultCode = MonitorContracts.ConnectParams.ResultCodes.Success Then
                             ' A token is handed out only to a caller whose channel is
                             ' registered. A rejected or unregistered caller keeps the empty
                             ' AccessToken set in InitConnectParams.
