@@ -1221,7 +1221,7 @@ CleanUpClient:
                     ' The managed client retries the connection every 10 seconds and holds up to
                     ' 1000 pending messages. When the 1001st arrives, the oldest pending one is
                     ' dropped.
-                    Dim ManClientOptions As ManagedMqttClientOptions = New ManagedMqttClientOptionsBuilder _
+                    Dim ManClientOptions As ManagedMqttClientOptions = New ManagedMqttClientOptionsBuilder() _
                                                .WithAutoReconnectDelay(TimeSpan.FromSeconds(AUTO_RECONNECT_SECS)) _
                                                .WithMaxPendingMessages(MAX_PENDING_MESSAGES) _
                                                .WithPendingMessagesOverflowStrategy(MQTTnet.Server.MqttPendingMessagesOverflowStrategy.DropOldestQueuedMessage) _
