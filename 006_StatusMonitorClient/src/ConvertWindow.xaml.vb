@@ -486,7 +486,7 @@ Partial Friend Class ConvertWindow
         Try
             ' Pass the device types collection to the simple value converter.  The converter
             ' is defined within the ConvertWindow.xaml file.
-            CType(sender.FindResource("DevTypeConverter"), DeviceTypeConverter).DevTypes = Me.m_DevTypes
+            CType(sender.FindResource("DevTypeConverter"), DataDisplay.DeviceTypeConverter).DevTypes = Me.m_DevTypes
             Return True
 
         Catch ex As Exception

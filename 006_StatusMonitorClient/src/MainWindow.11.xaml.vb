@@ -48,7 +48,7 @@ Partial Friend Class MainWindow
                 ' failure ends the loop with no dialog.
                 If handled And (result.Success) And (result.Item IsNot Nothing) Then
                     'Get the server params
-                    Dim params As ServerParams = m_State.GetServerParams
+                    Dim params As Settings.ServerParams = m_State.GetServerParams
 
                     'Validate new password
                     Dim newPassword As New SetPasswordWindow
@@ -184,7 +184,7 @@ Partial Friend Class MainWindow
     End Sub
 
     Private Async Sub cmdSettings_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdSettings.Click
-        Dim allSettings As ServerSettings = Nothing
+        Dim allSettings As Settings.ServerSettings = Nothing
         If m_Active Then
             Return
         End If
@@ -228,7 +228,7 @@ Partial Friend Class MainWindow
 
                     If showPanel Then
                         'Get the server params
-                        Dim params As ServerParams = m_State.GetServerParams
+                        Dim params As Settings.ServerParams = m_State.GetServerParams
 
                         'Show the settings panel
                         Dim view As New SettingsWindow()

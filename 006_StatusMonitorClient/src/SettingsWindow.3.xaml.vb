@@ -3,6 +3,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Runtime.CompilerServices
 Imports StatusMonitor.Support
+Imports Validation = StatusMonitor.Support.Validation
 Imports StatusMonitor.Converters
 Imports StatusMonitor.Settings
 Imports StatusMonitor.Client.DataDisplay

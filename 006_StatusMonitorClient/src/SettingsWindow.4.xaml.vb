@@ -11,8 +11,6 @@ Partial Class SettingsWindow
 
 #Region " Variables "
 
-    Public Property Params As ServerParams
-
 #End Region
 #Region " Support Functions "
 

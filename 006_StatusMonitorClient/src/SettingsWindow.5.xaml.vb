@@ -389,7 +389,7 @@ Partial Class SettingsWindow
                     MailHourlyGrid.Visibility = Windows.Visibility.Collapsed
                     ' Send-normal means different things in each mode, so its tooltip is swapped
                     ' along with the mode.
-                    lblMailSendNormal.ToolTip = CType(Me.FindResource("MailSendNormalFailTip"), ToolTip)
+                    lblMailSendNormal.ToolTip = CType(Me.FindResource("MailSendNormalFailTip"), Controls.ToolTip)
                     chkMailSendNormal.ToolTip = lblMailSendNormal.ToolTip
 
                 Case Enums.MailModes.Schedule
@@ -410,7 +410,7 @@ Partial Class SettingsWindow
                         MailDailyPanel.Visibility = Windows.Visibility.Visible
                         MailHourlyGrid.Visibility = Windows.Visibility.Collapsed
                     End If
-                    lblMailSendNormal.ToolTip = CType(Me.FindResource("MailSendNormalSchedTip"), ToolTip)
+                    lblMailSendNormal.ToolTip = CType(Me.FindResource("MailSendNormalSchedTip"), Controls.ToolTip)
                     chkMailSendNormal.ToolTip = lblMailSendNormal.ToolTip
 
             End Select
@@ -444,7 +444,7 @@ Partial Class SettingsWindow
 
             ' If the stored threshold is outside the combo's range, this fails and the result is
             ' False. The other fields are still set.
-            If Not cboFailThreshold.SelectComboValue(HBValues.FailThreshold) Then Result = False
+            If Not ComboCtrl.SelectComboValue(cboFailThreshold, HBValues.FailThreshold) Then Result = False
 
             Return Result
 
@@ -465,7 +465,7 @@ Partial Class SettingsWindow
         Try
             Dim Result As Boolean = True
 
-            If Not cboSyslogLevel.SelectComboByValue(LogValues.LogLevel) Then Result = False
+            If Not ComboCtrl.SelectComboByValue(cboSyslogLevel, LogValues.LogLevel) Then Result = False
             chkSyslogInitMsg.IsChecked = LogValues.InitMsg
             ' A status time of zero or less means periodic status is off. The box then gets the
             ' default time, so turning it on shows a usable value.
@@ -544,7 +544,7 @@ Partial Class SettingsWindow
             chkMailIgnoreCerts.IsChecked = MailValues.IgnoreCerts
 
             'Handle selecting the appropriate secure type
-            If Not cboMailSecureType.SelectComboByValue(MailValues.SecureType) Then
+            If Not ComboCtrl.SelectComboByValue(cboMailSecureType, MailValues.SecureType) Then
                 Result = False
                 SelectDefaultMailSecureType()
             End If
@@ -571,9 +571,9 @@ Partial Class SettingsWindow
 
             ' Without schedule support the mode is forced to Daily, whatever mode is stored.
             If Not m_AllowMailSchedule Then
-                If Not cboMailMode.SelectComboByValue(Enums.MailModes.Daily) Then Result = False
+                If Not ComboCtrl.SelectComboByValue(cboMailMode, Enums.MailModes.Daily) Then Result = False
             Else
-                If Not cboMailMode.SelectComboByValue(MailValues.MailMode) Then Result = False
+                If Not ComboCtrl.SelectComboByValue(cboMailMode, MailValues.MailMode) Then Result = False
                 If GetSelectedMailMode() = Enums.MailModes.Schedule Then
                     Dim AllMailTimes As List(Of Integer) = MailValues.GetMailTimes
                     ' One stored time means a daily schedule at that hour. More than one means
@@ -659,7 +659,7 @@ Partial Class SettingsWindow
             End If
 
             'Handle selecting the appropriate message format
-            If Not cboMQTTMsgFormat.SelectComboByValue(obj.MsgFormat) Then
+            If Not ComboCtrl.SelectComboByValue(cboMQTTMsgFormat, obj.MsgFormat) Then
                 Result = False
                 SelectDefaultMQTTFormat()
             End If

@@ -12,10 +12,6 @@ Partial Friend Class SettingsWindow
 
 #Region "Properties"
 
-    Public Property Params As ServerParams
-
-    Public Property AllowGlobal As Boolean
-
 #End Region
 
 #Region "Controls"

@@ -5,6 +5,7 @@ Imports System.Windows.Input
 Imports MonitorContracts
 Imports Nortavio.LogWriters
 Imports StatusMonitor.Support
+Imports Validation = StatusMonitor.Support.Validation
 
 Partial Class SettingsWindow
     Inherits System.Windows.Window
@@ -274,7 +275,7 @@ Partial Class SettingsWindow
                         ' IP addresses are reformatted with FixIP. Host names are kept as trimmed.
                         If MailEnabled Or TempStr.Length > 0 Then
                             If Validation.ValidNetAddress(TempStr, NetType) Then
-                                If NetType = Validation.IPHOST_TYPE.IP Then
+                                If NetType = Validation.IPHOST_TYPE.IPAddr Then
                                     txtMailHost.Text = Validation.FixIP(TempStr)
                                 End If
                             Else
@@ -561,7 +562,7 @@ Partial Class SettingsWindow
                         txtVAlertServerName.Text = TempStr
                         If VAlertEnabled Or TempStr.Length > 0 Then
                             If Validation.ValidNetAddress(TempStr, NetType) Then
-                                If NetType = Validation.IPHOST_TYPE.IP Then
+                                If NetType = Validation.IPHOST_TYPE.IPAddr Then
                                     txtVAlertServerName.Text = Validation.FixIP(TempStr)
                                 End If
                             Else
@@ -666,7 +667,7 @@ Partial Class SettingsWindow
                         txtMQTTServerName.Text = TempStr
                         If MQTTEnabled Or TempStr.Length > 0 Then
                             If Validation.ValidNetAddress(TempStr, NetType) Then
-                                If NetType = Validation.IPHOST_TYPE.IP Then
+                                If NetType = Validation.IPHOST_TYPE.IPAddr Then
                                     txtMQTTServerName.Text = Validation.FixIP(TempStr)
                                 End If
                             Else

@@ -383,14 +383,14 @@ Friend Class ExtSuperImageConverter
 		'
 		Try
 			If (value IsNot Nothing) Then
-				Dim ExtState As Enums.ExternReferenceTestState = CType(value, Enums.ExternReferenceTestState)
+				Dim ExtState As StatusMonitor.DataItems.ExtSuperItem.InputStates = CType(value, StatusMonitor.DataItems.ExtSuperItem.InputStates)
 				'
 				Select Case (ExtState)
-					Case Enums.ExternReferenceTestState.Disabled
+					Case StatusMonitor.DataItems.ExtSuperItem.InputStates.NotUsed
 						Icon16x16 = "Images/DisabledSmall.ico"
-					Case Enums.ExternReferenceTestState.RefIsNormal
+					Case StatusMonitor.DataItems.ExtSuperItem.InputStates.Normal
 						Icon16x16 = "Images/NormalSmall.ico"
-					Case Enums.ExternReferenceTestState.RefInFailure
+					Case StatusMonitor.DataItems.ExtSuperItem.InputStates.Failure
 						Icon16x16 = "Images/FailureSmall.ico"
 				End Select
 			End If

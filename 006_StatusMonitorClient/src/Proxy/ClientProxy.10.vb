@@ -16,7 +16,7 @@ Namespace Proxy
 
             Dim Result As New ProxyResult
             Try
-                Result.Code = Await CheckContinueAsync()
+                Result = Await CheckContinueAsync()
                 If Result.Ready Then
                     ' Replacing the result drops the code from CheckContinueAsync. A False reply
                     ' from the server therefore returns the default code of a new ProxyResult.
@@ -54,7 +54,7 @@ Namespace Proxy
             Dim Result As New ProxyResult
             Try
                 ' See if the sync task has been canceled, completed or failed:
-                Result.Code = Await CheckContinueAsync()
+                Result = Await CheckContinueAsync()
                 If Result.Ready Then
                     ' As in SendTestVAlertAsync, the reset means a False reply never returns the
                     ' ready code.
@@ -95,7 +95,7 @@ Namespace Proxy
             Try
                 ' See if the sync task has been canceled, completed or failed:
                 If String.IsNullOrWhiteSpace(ItemID) = False Then
-                    Result.Code = Await CheckContinueAsync()
+                    Result = Await CheckContinueAsync()
                     If Result.Ready Then
 
                         Result = New ProxyResult
@@ -151,7 +151,7 @@ Namespace Proxy
             Dim Result As New ProxyResult
             Try
 
-                Result.Code = Await CheckContinueAsync()
+                Result = Await CheckContinueAsync()
                 If Result.Ready Then
 
                     Result = New ProxyResult
@@ -195,7 +195,7 @@ Namespace Proxy
             Dim Result As New ProxyResult
             Try
 
-                Result.Code = Await CheckContinueAsync()
+                Result = Await CheckContinueAsync()
                 If Result.Ready Then
 
                     Result = New ProxyResult

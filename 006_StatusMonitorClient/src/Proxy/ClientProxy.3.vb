@@ -91,6 +91,8 @@ Namespace Proxy
                     If (m_State.Initialize(params.Version, params.SystemID)) = True Then
                         'Signal that the configuration was updated.
                         InstanceUpdated = True
+                        ' Requests now carry the system ID the state was rebuilt for.
+                        ClientHeaders.SystemID = params.SystemID
                     Else
                         'Failed to re-initialize.
                         Result = False
@@ -797,7 +799,7 @@ Namespace Proxy
         End Sub
         '-============================================================================
         'Signals that an item was cleared.
-        Private Event ClearItemComplete As ClearItemCompleteEventHandler
+        Friend Event ClearItemComplete As ClearItemCompleteEventHandler
         'Signals that an item was cleared.
         Public Sub NotifyClearComplete(ByVal obj As TestStateResult) Implements IMonitorEvents.NotifyClearComplete
             Try

@@ -1,6 +1,6 @@
 Imports System.ServiceModel
 
-Imports MonitorSupport.ProxySupport
+Imports StatusMonitor.Client.Proxy.ProxySupport
 Imports StatusMonitor.Client.ClientSupport
 Imports StatusMonitor.Converters
 Imports StatusMonitor.Client.Proxy.MonitorClient

@@ -7,7 +7,7 @@ Imports System.Threading.Tasks
 Imports StatusMonitor.Contracts
 Imports StatusMonitor.Converters
 Imports StatusMonitor.DataItems
-Imports ProxySupport
+Imports StatusMonitor.Client.Proxy.ProxySupport
 Imports System.ServiceModel.Description
 Imports System.Windows.Threading
 

@@ -3,7 +3,7 @@ Imports System.ServiceModel.Description
 Imports System.Threading
 Imports System.IO
 Imports StatusMonitor.Contracts
-Imports StatusMonitor.Support.ProxySupport
+Imports StatusMonitor.Client.Proxy.ProxySupport
 Imports StatusMonitor.Support.FileValidation
 Imports StatusMonitor.Support.FileControl
 Imports StatusMonitor.Support.ThreadSupport

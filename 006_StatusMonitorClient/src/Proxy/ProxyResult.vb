@@ -1,4 +1,4 @@
-Imports StatusMonitor.Support.ProxySupport
+Imports StatusMonitor.Client.Proxy.ProxySupport
 
 Namespace Proxy
 
