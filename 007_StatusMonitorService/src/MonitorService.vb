@@ -8,6 +8,9 @@ Imports StatusMonitor.Server
 Imports StatusMonitor.Settings
 Imports StatusMonitor.StateManager
 
+' My.Application.Info.Title (ping payload, mail subjects) is Nothing under Mono without it.
+<Assembly: Reflection.AssemblyTitle("VIP Status Monitor Service")>
+
 ''' <summary>
 ''' The service itself: creates the state manager, hosts the WCF server for the console clients and
 ''' sets every manager going. DataPath, CryptoPhrase, ToolVersion and the remote port come from the
@@ -172,7 +175,11 @@ Public Class MonitorService
 
     Private Sub CloseHosts(ByVal Hosts As List(Of ServiceHost))
         For Each Host In Hosts
-            Host.Abort()
+            Try
+                Host.Close()
+            Catch ex As Exception
+                Host.Abort()
+            End Try
         Next
         Hosts.Clear()
     End Sub

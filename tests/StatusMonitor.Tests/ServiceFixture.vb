@@ -1,0 +1,242 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.ServiceModel
+Imports System.ServiceModel.Channels
+Imports StatusMonitor.Settings
+Imports StatusMonitor.StateManager
+Imports StatusMonitor.Support
+Imports Xunit
+Imports C = StatusMonitor.Contracts
+Imports E = StatusMonitor.Contracts.IMonitorEvents
+
+''' <summary>
+''' The real service (007 MonitorService) started in-process, with a console connected over net.tcp.
+'''   Using svc As New ServiceFixture(Sub(s) s.Heartbeat.EnableHB = True, Sub(m) m.AddTestItem(...))
+'''       Dim id = svc.Call(Function(c) c.AddTestItem(item)).Item.ItemID   ' IMonitorService call with the console's headers
+'''       svc.WaitFor(Function() svc.Events.Result(id) = 2, 20, "item good")   ' polls; fails the test with the text
+'''       svc.Stop()          ' OnStop (Dispose stops too, then drops the client and deletes the folders)
+'''   End Using
+''' - The service runs in an AppDomain of its own (ApplicationBase: the built service's bin folder; configuration: a copy
+'''   of its StatusMonitorService.exe.config with DataPath set to a temporary folder), so its app.config is in force. The
+'''   domain is made once and kept (Mono crashes on a domain made after an unloaded one, and at exit with two; it
+'''   reads the configuration once), so every fixture gets the same DataPath, emptied, and a new MonitorService.
+''' - Before the start a ServerStateManager with the config's CryptoPhrase seeds DataPath: remote access allowed with
+'''   Password on RemotePort (free; the file transfer host takes RemotePort + 1), free UDP ports for Ctrl.UDPPort and
+'''   Heartbeat.ControlPort, the shortest timings the validation allows (test delay, timeouts 1 s, fails before
+'''   notify 1, heartbeat and fire panel intervals 5 s); then the caller's settings edit and seed run.
+''' - Events (ServiceEvents) keeps every callback payload (Received), the last result per item ID and the last ServerState.
+''' - Tests that use it go in &lt;Collection("Service")&gt;, so two services never run at once.
+''' </summary>
+Public Class ServiceFixture : Implements IDisposable
+    Public Const Password As String = "secret1"
+    Private Shared ReadOnly s_Root As String = Path.Combine(Path.GetTempPath(), "smtest_service_" & Process.GetCurrentProcess().Id)
+    Public ReadOnly DataPath As String = Path.Combine(s_Root, "Data")
+    Public ReadOnly RemotePort As Integer = FreePort()
+    Public ReadOnly Events As New ServiceEvents
+    Private Shared s_Domain As AppDomain
+    Private ReadOnly m_Starter As ServiceStarter
+    Private m_Svc As C.IMonitorService
+    Private m_Token As String = "", m_SysID As String = ""
+    Private m_Stopped As Boolean, m_Error As String = ""
+
+    Public Sub New(Optional settings As Action(Of ServerSettings) = Nothing, Optional seed As Action(Of ServerStateManager) = Nothing)
+        Dim bin = RepoPath("007_StatusMonitorService/src/bin"), configFile = Path.Combine(s_Root, "service.config")
+        Dim config = XDocument.Load(Path.Combine(bin, "StatusMonitorService.exe.config"))
+        Dim app = config.Root.Element("appSettings").Elements("add").ToDictionary(Function(a) a.@key, Function(a) a)
+        app("DataPath").@value = DataPath
+        If Directory.Exists(DataPath) Then Directory.Delete(DataPath, True)
+        Directory.CreateDirectory(DataPath)
+        config.Save(configFile)
+        Using m As New ServerStateManager With {.DataPath = DataPath, .CryptoPhrase = app("CryptoPhrase").@value, .ToolVersion = "1.0"}
+            m.InitializeFromFiles()
+            m.SetSecureSettings(New SecureSettings With {.AllowRemote = True, .Password = Password, .RemotePortOverride = RemotePort}, False)
+            Dim s = m.GetServerSettings()
+            s.Ctrl.UDPPort = FreePort() : s.Ctrl.TestDelay = 1 : s.Ctrl.DeviceTimeout = 1 : s.Ctrl.FailsBeforeNotify = 1
+            s.Heartbeat.ControlPort = FreePort() : s.Heartbeat.SendInterval = 5 : s.Heartbeat.FailThreshold = 2
+            s.FirePanel.SendInterval = 5 : s.FirePanel.DeviceTimeout = 1
+            If settings IsNot Nothing Then settings(s)
+            Assert.True(m.SetServerSettings(s).Result, "seed settings")
+            If seed IsNot Nothing Then seed(m)
+        End Using
+        If s_Domain Is Nothing Then s_Domain = AppDomain.CreateDomain("service", Nothing, New AppDomainSetup With {.ApplicationBase = bin, .ConfigurationFile = configFile})
+        m_Starter = CType(s_Domain.CreateInstanceFromAndUnwrap(GetType(ServiceStarter).Assembly.Location, GetType(ServiceStarter).FullName), ServiceStarter)
+        Try
+            m_Starter.Start()
+            If Not Poll(AddressOf TryConnect, 20) Then Assert.True(False, "console did not connect over net.tcp: " & m_Error & " log: " &
+                String.Join("", Directory.GetFiles(DataPath, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText)))
+        Catch
+            Dispose()
+            Throw
+        End Try
+    End Sub
+
+    ''' <summary> A folder of this checkout; "bin" ends up in the build's configuration folder (Release/net48). </summary>
+    Public Shared Function RepoPath(relative As String) As String
+        Dim here = Path.GetDirectoryName(GetType(ServiceFixture).Assembly.Location)     ' tests/StatusMonitor.Tests/bin/<cfg>/net48
+        Dim p = Path.GetFullPath(Path.Combine(here, "../../../../..", relative))
+        Return If(relative.EndsWith("/bin"), Path.Combine(p, Path.GetFileName(Path.GetDirectoryName(here)), "net48"), p)
+    End Function
+
+    Public Shared Function FreePort() As Integer
+        Do
+            Dim l As New TcpListener(IPAddress.Any, 0)
+            l.Start()
+            Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+            l.Stop()
+            Try
+                Using a As New UdpClient(p), b As New UdpClient(p + 1)
+                End Using
+                Dim l2 As New TcpListener(IPAddress.Any, p + 1)
+                l2.Start() : l2.Stop()
+                Return p
+            Catch ex As SocketException
+            End Try
+        Loop
+    End Function
+
+    Private Function TryConnect() As Boolean
+        Try
+            If m_Svc Is Nothing Then m_Svc = New DuplexChannelFactory(Of C.IMonitorService)(New InstanceContext(Events), New NetTcpBinding(SecurityMode.None) With {.SendTimeout = TimeSpan.FromSeconds(5)}, "net.tcp://127.0.0.1:" & RemotePort & "/StatusMonitor/Monitor").CreateChannel()
+            Dim r = [Call](Function(s) s.Connect(8, 8, Password))
+            m_Token = r.AccessToken : m_SysID = r.ServiceState.SystemID
+            Return r.ResultCode = C.ConnectParams.ResultCodes.Success
+        Catch ex As Exception
+            m_Error = ex.Message
+            If m_Svc IsNot Nothing Then CType(m_Svc, ICommunicationObject).Abort()
+            m_Svc = Nothing
+            Threading.Thread.Sleep(200)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary> Calls the service with the console's headers (client ID, system ID, access token). </summary>
+    Public Function [Call](Of T)(f As Func(Of C.IMonitorService, T)) As T
+        Using New OperationContextScope(CType(m_Svc, IContextChannel))
+            Dim h = OperationContext.Current.OutgoingMessageHeaders
+            h.Add(MessageHeader.CreateHeader(CustomHeaders.CLIENT_ID, CustomHeaders.NAME_SPACE, "test-console"))
+            h.Add(MessageHeader.CreateHeader(CustomHeaders.SYSTEM_ID, CustomHeaders.NAME_SPACE, m_SysID))
+            h.Add(MessageHeader.CreateHeader(CustomHeaders.ACCESS_TOKEN, CustomHeaders.NAME_SPACE, m_Token))
+            Return f(m_Svc)
+        End Using
+    End Function
+
+    ''' <summary> Polls every 100 ms (a NullReferenceException counts as not yet); False when the time ran out. </summary>
+    Public Shared Function Poll(condition As Func(Of Boolean), seconds As Integer) As Boolean
+        Dim until = DateTime.UtcNow.AddSeconds(seconds)
+        Do
+            Try
+                If condition() Then Return True
+            Catch ex As NullReferenceException
+            End Try
+            If DateTime.UtcNow > until Then Return False
+            Threading.Thread.Sleep(100)
+        Loop
+    End Function
+
+    ''' <summary> Polls, then fails the test with what and the callbacks seen. </summary>
+    Public Sub WaitFor(condition As Func(Of Boolean), seconds As Integer, what As String)
+        If Not Poll(condition, seconds) Then Assert.True(False, "timed out (" & seconds & " s) waiting for: " & what & "; seen: " & Events.ToString())
+    End Sub
+
+    Public Sub [Stop]()
+        If m_Stopped Then Return
+        m_Stopped = True
+        m_Starter.Stop()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            [Stop]()
+        Finally
+            If m_Svc IsNot Nothing Then CType(m_Svc, ICommunicationObject).Abort()     ' Close hangs on Mono's duplex channels
+            Try
+                Directory.Delete(s_Root, True)
+            Catch ex As IOException
+            End Try
+        End Try
+    End Sub
+End Class
+
+''' <summary> Lives in the service's AppDomain: creates MonitorService and runs its protected OnStart / OnStop. </summary>
+Public Class ServiceStarter : Inherits MarshalByRefObject
+    Private m_Service As Object
+
+    Public Sub Start()
+        m_Service = Activator.CreateInstance("StatusMonitorService", "StatusMonitor.Service.MonitorService").Unwrap()
+        Run("OnStart", New Object() {New String() {}})
+    End Sub
+
+    Public Sub [Stop]()
+        Run("OnStop", Nothing)
+    End Sub
+
+    Private Sub Run(name As String, args As Object())
+        Try
+            m_Service.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(m_Service, args)
+        Catch ex As TargetInvocationException
+            Throw New Exception(name & ": " & ex.InnerException.ToString())
+        End Try
+    End Sub
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+End Class
+
+''' <summary> The console's callback side: keeps every payload, the last result of each item and the last server state. </summary>
+<CallbackBehavior(UseSynchronizationContext:=False, ConcurrencyMode:=ConcurrencyMode.Multiple)>
+Public Class ServiceEvents : Implements E
+    Public ReadOnly Received As New ConcurrentQueue(Of Object)
+    Public ReadOnly Results As New ConcurrentDictionary(Of String, C.ResultParams)
+    Public Property State As C.ServerState
+
+    ''' <summary> The last result reported for the item (-1: none yet). </summary>
+    Public Function Result(id As String) As Integer
+        Dim r As C.ResultParams = Nothing
+        Return If(Results.TryGetValue(id, r), r.Result, -1)
+    End Function
+
+    Public Overrides Function ToString() As String
+        Return String.Join(", ", Results.Values.Select(Function(r) r.ItemID & "=" & r.Result)) & " state " & If(State Is Nothing, "-", $"normal {State.NormalCount} failure {State.FailureCount} alarm {State.AlarmCount} relay {State.RelayState}") &
+            " (" & String.Join(" ", Received.Select(Function(o) o.GetType().Name).Distinct()) & ")"
+    End Function
+
+    Private Sub Add(o As Object, state As C.ServerState, ParamArray items As C.ResultParams())
+        Received.Enqueue(o)
+        If state IsNot Nothing Then Me.State = state
+        For Each x In items
+            Results(x.ItemID) = x
+        Next
+    End Sub
+
+    Public Sub A() Implements E.CloseAllRemotesRequested
+        Add(NameOf(E.CloseAllRemotesRequested), Nothing)
+    End Sub
+    Public Sub B(o As C.ServerState) Implements E.ConfigFileOpened, E.MultiItemsChanged, E.NewSessionCreated, E.ServerStateChanged
+        Add(o, o)
+    End Sub
+    Public Sub D(o As C.TestStateResult) Implements E.TestItemAdded, E.TestItemModified, E.TestItemStateChanged
+        Add(o, o.State, New C.ResultParams With {.ItemID = o.Item.ItemID, .Result = o.Item.Result, .FirePanelParams = o.Item.FirePanelParams})
+    End Sub
+    Public Sub R(o As C.TestStateResult) Implements E.TestItemRemoved, E.NotifyClearComplete
+        Add(o, o.State)
+    End Sub
+    Public Sub F(o As C.TestMultiResult) Implements E.MultiStateChanged
+        Add(o, o.State, o.Items.ToArray())
+    End Sub
+    Public Sub G(o As C.SendMailResult) Implements E.SendMailComplete
+        Add(o, Nothing)
+    End Sub
+    Public Sub H(o As C.SendMQTTResult) Implements E.SendMQTTComplete
+        Add(o, Nothing)
+    End Sub
+    Public Sub I(o As C.SendVAlertResult) Implements E.SendVAlertComplete
+        Add(o, Nothing)
+    End Sub
+    Public Sub J(o As C.TrackParams) Implements E.ServerPulse
+        Add(o, Nothing)
+    End Sub
+End Class
