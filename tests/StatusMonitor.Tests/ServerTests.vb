@@ -49,7 +49,7 @@ Public Class ServerTests : Implements IDisposable
 
     Public Sub Dispose() Implements IDisposable.Dispose
         CType(m_Svc, ICommunicationObject).Abort()     ' Close hangs on Mono's duplex channels
-        m_Hosts.ForEach(Sub(h) h.Abort())
+        m_Hosts.ForEach(Sub(h) h.Close(TimeSpan.FromSeconds(10)))
         m_State.Dispose()
         Directory.Delete(m_Dir, True)
     End Sub
