@@ -419,8 +419,8 @@ Friend Class MQTTManager
             SyncLock m_TestLock
                 If m_TestItems.Count > 0 Then
                     ' Tokens are only cancelled here. Each test task removes its own entry when it
-                    ' finishes.
-                    For Each TrackItem In m_TestItems.Values
+                    ' finishes, which can happen within Cancel (same thread), so a copy is walked.
+                    For Each TrackItem In m_TestItems.Values.ToList()
                         If TrackItem IsNot Nothing Then
                             If TrackItem.CancelToken IsNot Nothing Then
                                 TrackItem.CancelToken.Cancel()

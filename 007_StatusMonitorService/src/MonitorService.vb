@@ -97,8 +97,11 @@ Public Class MonitorService
         m_VAlert.AlertValues = Values.VAlert
         m_VAlert.StartManager(True)
         m_MQTT = New MQTTManager()
-        m_MQTT.UpdateSettings(Values.MQTT)
+        UpdateMQTT(Values.MQTT)
         m_MQTT.StartManager(True)
+        AddHandler m_State.TestResultSingleChanged, Sub(sender, e) SendAlerts(e)
+        AddHandler m_State.TestResultMultiChanged, Sub(sender, e) e.ResultList.ForEach(AddressOf SendAlerts)
+        AddHandler m_State.InitialTestsComplete, AddressOf HandleInitialTestsComplete
 
         m_Test = New TestManager(Values.Ctrl, m_UDP, m_State)
         m_Test.LocalIP = LocalIP
@@ -109,6 +112,18 @@ Public Class MonitorService
         AddHandler m_Server.ActivateHeartRequested, Sub(sender, e) m_HB.StartClient()
         AddHandler m_Server.ActivateUDPRequested, Sub(sender, e) m_UDP.StartClient()
         AddHandler m_Server.ClearExtSuperRequested, AddressOf HandleClearExtSuperRequested
+        AddHandler m_Server.TestEMailRequested, Sub(sender, e) m_Mail.SendTestMessage(e.MessageID, e.TestVals)
+        AddHandler m_Server.TestEMailCanceled, Sub(sender, e) m_Mail.CancelTestMessage()
+        AddHandler m_Mail.SendMailComplete, Sub(sender, e) m_Server.NotifyMailResult(e)
+        AddHandler m_Server.TestVAlertRequested, Sub(sender, e) m_VAlert.SendTestMessage(e.MessageID, e.TestVals)
+        AddHandler m_Server.TestVAlertCanceled, Sub(sender, e) m_VAlert.CancelTestMessage()
+        AddHandler m_VAlert.SendAlertComplete, Sub(sender, e) m_Server.NotifyVAlertResult(e)
+        AddHandler m_Server.TestMQTTRequested, Sub(sender, e) m_MQTT.SendTestMessage(New MQTTManager.BaseMQTTMsg(e.MessageID) With {.IsTestMessage = True,
+            .Payload = MQTTPayload(e.TestVals, JSON.STATUS_TEST, "This is a test message from '" & My.Application.Info.Title & "' to verify MQTT settings.", {})}, e.TestVals)
+        AddHandler m_Server.TestMQTTCanceled, Sub(sender, e) m_MQTT.CancelTestMessage(e.MessageID)
+        AddHandler m_MQTT.SendMessageComplete, Sub(sender, e) m_Server.NotifyMQTTResult(e)
+        AddHandler m_Server.TestSyslogRequested, Sub(sender, e) m_Syslog.SendAbsolute(Enums.LogLevels.Notice, Enums.LogStyles.None,
+            "This is a test message from '" & My.Application.Info.Title & "' to verify syslog settings.", Now, SyslogManager.Facilities.NONE, "", "", e)
         ' Local consoles come over named pipes (Windows); the tcp hosts follow the remote settings.
         OpenHosts(m_LocalHosts, Uri.UriSchemeNetPipe, 0)
 
@@ -207,13 +222,14 @@ Public Class MonitorService
         m_Relay.InitManager(e.Relay)
         m_Mail.MailValues = e.Mail
         m_VAlert.AlertValues = e.VAlert
-        m_MQTT.UpdateSettings(e.MQTT)
+        UpdateMQTT(e.MQTT)
         m_Syslog.LogValues = e.Syslog
     End Sub
 
     Private Sub HandleNetworkAddressChanged(ByVal sender As Object, ByVal e As NetworkAddressArgs)
         m_Syslog.LocalIP = e.NewAddress
         m_Mail.LocalIP = e.NewAddress
+        UpdateMQTT(m_MQTT.SettingValues)
         m_VAlert.LocalIP = e.NewAddress
         m_Test.LocalIP = e.NewAddress
         m_UDP.StartClient(e.NewAddress)
@@ -251,6 +267,7 @@ Public Class MonitorService
             m_Server.RaiseServerPulse(Params)
             m_Server.CheckClientConnections()
             m_Server.CleanTempFiles()
+            SendScheduledMail()
         Catch ex As Exception
             Trace.WriteLine(ex.ToString)
         End Try
