@@ -108,6 +108,18 @@ Public Class ClientTests : Implements IDisposable
     End Sub
 
     <Fact>
+    Public Sub TrayComponentIsMadeWithItsMenuAndSilenceAlarmImage()
+        ' As AppController.InitializeNotifyComponent makes it; Windows Forms runs under Xvfb (tests/run).
+        Using tray As New NotifyIconWrapper
+            tray.InitNotifyIcon(False, Nothing, Nothing, Nothing)
+            Assert.Same(tray.MainContextMenuStrip, tray.MainNotifyIcon.ContextMenuStrip)
+            Assert.Contains(tray.mnuSilenceAlarm, tray.MainContextMenuStrip.Items.Cast(Of Object))
+            Assert.NotNull(tray.mnuSilenceAlarm.Image)
+            Assert.Equal("Exit", tray.mnuExit.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FilterNeverHidesARequiredState()
         Dim f As New TestItemFilter(New HashSet(Of TestStates) From {TestStates.Muted})
         Assert.False(f.HideState(TestStates.Muted))
