@@ -109,6 +109,8 @@ Public Class MonitorService
 
         m_Server = New MonitorServer(m_State)
         m_Files = New FileTransferServer(m_Server)
+        ' Transfer files left by the last run; while consoles are attached a reserved file waits for its transfer.
+        m_Server.CleanTempFiles()
         AddHandler m_Server.ActivateHeartRequested, Sub(sender, e) m_HB.StartClient()
         AddHandler m_Server.ActivateUDPRequested, Sub(sender, e) m_UDP.StartClient()
         AddHandler m_Server.ClearExtSuperRequested, AddressOf HandleClearExtSuperRequested
@@ -266,7 +268,6 @@ Public Class MonitorService
             m_State.ValidateState(False, m_UDP.GetPortStateEventArgs(), m_HB.GetPortStateEventArgs(), Raised, Params)
             m_Server.RaiseServerPulse(Params)
             m_Server.CheckClientConnections()
-            m_Server.CleanTempFiles()
             SendScheduledMail()
         Catch ex As Exception
             Trace.WriteLine(ex.ToString)
