@@ -179,6 +179,7 @@ Public Class MonitorService
             Dim Host As New ServiceHost(Instance, New Uri("net.pipe://localhost/StatusMonitor/"), New Uri("net.tcp://localhost:" & Math.Max(TcpPort, 1) & "/StatusMonitor/"))
             For Each Endpoint In Host.Description.Endpoints.ToList()
                 If Endpoint.Address.Uri.Scheme <> Scheme Then Host.Description.Endpoints.Remove(Endpoint)
+                If TypeOf Endpoint.Binding Is NetNamedPipeBinding Then Endpoint.Binding = PipeBinding(Instance Is m_Files)
             Next
             Try
                 Host.Open()
@@ -189,6 +190,23 @@ Public Class MonitorService
             End Try
         Next
     End Sub
+
+    ''' <summary>
+    ''' The console's MonitorPipeBinding or, streamed, FileTransferPipeBinding (006 App.config), made
+    ''' here: Mono can not apply a netNamedPipeBinding configuration.
+    ''' </summary>
+    Private Shared Function PipeBinding(ByVal Streamed As Boolean) As NetNamedPipeBinding
+        Dim Size As Integer = If(Streamed, 104857600, 4194304)
+        Dim Binding As New NetNamedPipeBinding With {.MaxReceivedMessageSize = Size}
+        Binding.ReaderQuotas.MaxStringContentLength = Size
+        Binding.ReaderQuotas.MaxArrayLength = Size
+        If Streamed Then
+            Binding.TransferMode = TransferMode.Streamed
+            Binding.SendTimeout = TimeSpan.FromMinutes(10)
+            Binding.ReceiveTimeout = TimeSpan.FromMinutes(10)
+        End If
+        Return Binding
+    End Function
 
     Private Sub CloseHosts(ByVal Hosts As List(Of ServiceHost))
         For Each Host In Hosts

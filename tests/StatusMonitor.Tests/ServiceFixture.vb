@@ -22,7 +22,8 @@ Imports E = StatusMonitor.Contracts.IMonitorEvents
 ''' - The service runs in an AppDomain of its own (ApplicationBase: the built service's bin folder; configuration: a copy
 '''   of its StatusMonitorService.exe.config with DataPath set to a temporary folder), so its app.config is in force. The
 '''   domain is made once and kept (Mono crashes on a domain made after an unloaded one, and at exit with two; it
-'''   reads the configuration once), so every fixture gets the same DataPath, emptied, and a new MonitorService.
+'''   reads the configuration once), so every fixture gets the same DataPath, emptied, and a new MonitorService. With
+'''   ownProcess it is started as README starts it, by mono-service in the DataPath's parent folder, and stopped by kill.
 ''' - Before the start a ServerStateManager with the config's CryptoPhrase seeds DataPath: remote access allowed with
 '''   Password on RemotePort (free; the file transfer host takes RemotePort + 1), free UDP ports for Ctrl.UDPPort and
 '''   Heartbeat.ControlPort, the shortest timings the validation allows (test delay, timeouts 1 s, fails before
@@ -39,10 +40,13 @@ Public Class ServiceFixture : Implements IDisposable
     Private Shared s_Domain As AppDomain
     Private ReadOnly m_Starter As ServiceStarter
     Private m_Svc As C.IMonitorService
-    Private m_Token As String = "", m_SysID As String = ""
+    ''' <summary> The console's session: its access token and the service's system ID. </summary>
+    Public Token As String = "", SystemID As String = ""
+    ''' <summary> ownProcess: the service started as README starts it (mono-service), in a process of its own. </summary>
+    Private m_Process As Process
     Private m_Stopped As Boolean, m_Error As String = ""
 
-    Public Sub New(Optional settings As Action(Of ServerSettings) = Nothing, Optional seed As Action(Of ServerStateManager) = Nothing)
+    Public Sub New(Optional settings As Action(Of ServerSettings) = Nothing, Optional seed As Action(Of ServerStateManager) = Nothing, Optional ownProcess As Boolean = False)
         Dim bin = RepoPath("007_StatusMonitorService/src/bin"), configFile = Path.Combine(s_Root, "service.config")
         Dim config = XDocument.Load(Path.Combine(bin, "StatusMonitorService.exe.config"))
         Dim app = config.Root.Element("appSettings").Elements("add").ToDictionary(Function(a) a.@key, Function(a) a)
@@ -61,10 +65,14 @@ Public Class ServiceFixture : Implements IDisposable
             Assert.True(m.SetServerSettings(s).Result, "seed settings")
             If seed IsNot Nothing Then seed(m)
         End Using
-        If s_Domain Is Nothing Then s_Domain = AppDomain.CreateDomain("service", Nothing, New AppDomainSetup With {.ApplicationBase = bin, .ConfigurationFile = configFile})
-        m_Starter = CType(s_Domain.CreateInstanceFromAndUnwrap(GetType(ServiceStarter).Assembly.Location, GetType(ServiceStarter).FullName), ServiceStarter)
         Try
-            m_Starter.Start()
+            If ownProcess Then     ' its app.config DataPath "Data" is in the working folder
+                m_Process = Process.Start(New ProcessStartInfo("mono-service", $"--no-daemon -l:{s_Root}/service.lock -d:{s_Root} {bin}/StatusMonitorService.exe") With {.UseShellExecute = False})
+            Else
+                If s_Domain Is Nothing Then s_Domain = AppDomain.CreateDomain("service", Nothing, New AppDomainSetup With {.ApplicationBase = bin, .ConfigurationFile = configFile})
+                m_Starter = CType(s_Domain.CreateInstanceFromAndUnwrap(GetType(ServiceStarter).Assembly.Location, GetType(ServiceStarter).FullName), ServiceStarter)
+                m_Starter.Start()
+            End If
             If Not Poll(AddressOf TryConnect, 20) Then Assert.True(False, "console did not connect over net.tcp: " & m_Error & " log: " &
                 String.Join("", Directory.GetFiles(DataPath, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText)))
         Catch
@@ -101,7 +109,7 @@ Public Class ServiceFixture : Implements IDisposable
         Try
             If m_Svc Is Nothing Then m_Svc = New DuplexChannelFactory(Of C.IMonitorService)(New InstanceContext(Events), New NetTcpBinding(SecurityMode.None) With {.SendTimeout = TimeSpan.FromSeconds(5)}, "net.tcp://127.0.0.1:" & RemotePort & "/StatusMonitor/Monitor").CreateChannel()
             Dim r = [Call](Function(s) s.Connect(8, 8, Password))
-            m_Token = r.AccessToken : m_SysID = r.ServiceState.SystemID
+            Token = r.AccessToken : SystemID = r.ServiceState.SystemID
             Return r.ResultCode = C.ConnectParams.ResultCodes.Success
         Catch ex As Exception
             m_Error = ex.Message
@@ -117,8 +125,8 @@ Public Class ServiceFixture : Implements IDisposable
         Using New OperationContextScope(CType(m_Svc, IContextChannel))
             Dim h = OperationContext.Current.OutgoingMessageHeaders
             h.Add(MessageHeader.CreateHeader(CustomHeaders.CLIENT_ID, CustomHeaders.NAME_SPACE, "test-console"))
-            h.Add(MessageHeader.CreateHeader(CustomHeaders.SYSTEM_ID, CustomHeaders.NAME_SPACE, m_SysID))
-            h.Add(MessageHeader.CreateHeader(CustomHeaders.ACCESS_TOKEN, CustomHeaders.NAME_SPACE, m_Token))
+            h.Add(MessageHeader.CreateHeader(CustomHeaders.SYSTEM_ID, CustomHeaders.NAME_SPACE, SystemID))
+            h.Add(MessageHeader.CreateHeader(CustomHeaders.ACCESS_TOKEN, CustomHeaders.NAME_SPACE, Token))
             Return f(m_Svc)
         End Using
     End Function
@@ -144,7 +152,12 @@ Public Class ServiceFixture : Implements IDisposable
     Public Sub [Stop]()
         If m_Stopped Then Return
         m_Stopped = True
-        m_Starter.Stop()
+        If m_Process Is Nothing Then
+            m_Starter.Stop()
+        Else
+            Process.Start("kill", CStr(m_Process.Id)).WaitForExit()     ' mono-service runs OnStop
+            Assert.True(m_Process.WaitForExit(20000), "service process ended")
+        End If
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -1,5 +1,8 @@
 Imports System.IO
 Imports System.Net.Sockets
+Imports System.ServiceModel
+Imports StatusMonitor.Support
+Imports StatusMonitor.Client.Proxy
 Imports StatusMonitor.Enums
 Imports Xunit
 Imports C = StatusMonitor.Contracts
@@ -37,4 +40,52 @@ Public Class ServiceTests
             Assert.Contains("Service stopping", log)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A local console's save config and CSV import over the service's pipe endpoint, with the console's headers
+    ''' (ClientMsgBehavior) and its FileTransferPipeBinding (006 App.config) made in code: Mono's client can't apply a
+    ''' netNamedPipeBinding configuration either, so FileTransferProxy can't run here (README). The service runs in a
+    ''' process of its own: a closed pipe host under Mono goes on listening, and holds the pipe names in its process.
+    ''' </summary>
+    <Fact>
+    Public Sub LocalConsoleSavesConfigAndImportsOverThePipe()
+        Using svc As New ServiceFixture(seed:=Sub(m) m.AddTestItem(Device("Cam", "10.213.0.2")), ownProcess:=True)
+            ClientHeaders.AccessToken = svc.Token : ClientHeaders.SystemID = svc.SystemID
+            Dim saved = Path.Combine(svc.DataPath, "saved.ini"), csv = Path.Combine(svc.DataPath, "import.csv")
+            Dim request As New C.DownloadRequest With {.FileName = svc.Call(Function(s) s.RequestConfigDownload()).FileName}
+            Dim sum = Pipe(Function(t)
+                               Dim r = t.DownloadFile(request)
+                               Using f = File.Create(saved)
+                                   r.DataStream.CopyTo(f)
+                               End Using
+                               Return r.CheckSum
+                           End Function)
+            Assert.Equal(sum, FileValidation.GetMD5HashFromFile(saved))
+            Assert.Contains("10.213.0.2", File.ReadAllText(saved))
+
+            ' Over the pipe binding's 64 KB default: one new device, the rest repeats of it.
+            File.WriteAllText(csv, "ipaddress,typeid,boxname" & vbCrLf & String.Concat(Enumerable.Repeat("10.213.0.9,1,Door" & vbCrLf, 5000)))
+            Dim name = svc.Call(Function(s) s.RequestFileUpload()).FileName
+            Using data = File.OpenRead(csv)
+                Assert.True(Pipe(Function(t) t.UploadFile(New C.UploadRequest With {.FileName = name, .CheckSum = FileValidation.GetMD5HashFromFile(csv), .DataStream = data})).UploadSucceeded)
+            End Using
+            Assert.Equal(1, svc.Call(Function(s) s.OpenImportFile(name)).ItemsAdded)
+        End Using
+    End Sub
+
+    Private Shared Function Pipe(Of T)(f As Func(Of C.IFileTransferService, T)) As T
+        Dim binding As New NetNamedPipeBinding With {.TransferMode = TransferMode.Streamed, .MaxReceivedMessageSize = 104857600}
+        binding.ReaderQuotas.MaxStringContentLength = 104857600
+        binding.ReaderQuotas.MaxArrayLength = 104857600
+        Dim factory As New ChannelFactory(Of C.IFileTransferService)(binding, "net.pipe://localhost/StatusMonitor/FileTransfer")
+        factory.Endpoint.Behaviors.Add(New ClientMsgBehavior())
+        Try
+            ' Mono's pipe client waits on past its timeouts where the endpoint's binding doesn't match.
+            Dim answer = Task.Run(Function() f(factory.CreateChannel()))
+            Assert.True(answer.Wait(30000), "no answer over the pipe")
+            Return answer.Result
+        Finally
+            factory.Abort()
+        End Try
+    End Function
 End Class
