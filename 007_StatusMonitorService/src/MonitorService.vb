@@ -117,13 +117,16 @@ Public Class MonitorService
         AddHandler m_Server.TestEMailRequested, Sub(sender, e) m_Mail.SendTestMessage(e.MessageID, e.TestVals)
         AddHandler m_Server.TestEMailCanceled, Sub(sender, e) m_Mail.CancelTestMessage()
         AddHandler m_Mail.SendMailComplete, Sub(sender, e) m_Server.NotifyMailResult(e)
+        AddHandler m_Mail.SendMailComplete, Sub(sender, e) LogFailedSend(e.Result, e.IsTestMessage, Enums.LogStyles.MailSend, e.ErrorMsg)
         AddHandler m_Server.TestVAlertRequested, Sub(sender, e) m_VAlert.SendTestMessage(e.MessageID, e.TestVals)
         AddHandler m_Server.TestVAlertCanceled, Sub(sender, e) m_VAlert.CancelTestMessage()
         AddHandler m_VAlert.SendAlertComplete, Sub(sender, e) m_Server.NotifyVAlertResult(e)
+        AddHandler m_VAlert.SendAlertComplete, Sub(sender, e) LogFailedSend(e.SendResult, e.IsTestMessage, Enums.LogStyles.vAlertSend, e.ErrorMsg)
         AddHandler m_Server.TestMQTTRequested, Sub(sender, e) m_MQTT.SendTestMessage(New MQTTManager.BaseMQTTMsg(e.MessageID) With {.IsTestMessage = True,
             .Payload = MQTTPayload(e.TestVals, JSON.STATUS_TEST, "This is a test message from '" & My.Application.Info.Title & "' to verify MQTT settings.", {})}, e.TestVals)
         AddHandler m_Server.TestMQTTCanceled, Sub(sender, e) m_MQTT.CancelTestMessage(e.MessageID)
         AddHandler m_MQTT.SendMessageComplete, Sub(sender, e) m_Server.NotifyMQTTResult(e)
+        AddHandler m_MQTT.SendMessageComplete, Sub(sender, e) LogFailedSend(e.SendResult, e.IsTestMessage, Enums.LogStyles.MQTTSend, e.ErrorMsg)
         AddHandler m_Server.TestSyslogRequested, Sub(sender, e) m_Syslog.SendAbsolute(Enums.LogLevels.Notice, Enums.LogStyles.None,
             "This is a test message from '" & My.Application.Info.Title & "' to verify syslog settings.", Now, SyslogManager.Facilities.NONE, "", "", e)
         ' Local consoles come over named pipes (Windows); the tcp hosts follow the remote settings.
@@ -272,6 +275,11 @@ Public Class MonitorService
 
     Private Sub HandleClearExtSuperRequested(ByVal sender As Object, ByVal e As ClearItemEventArgs)
         m_Server.NotifyClearItemResult(m_Test.PerformExtSuperClear(e.RequestID, e.ItemID, e.ClearFlags))
+    End Sub
+
+    ''' <summary> A failed alert send, not a console's test, goes to the log file and syslog too (HandleLogEvent). </summary>
+    Private Sub LogFailedSend(ByVal Sent As Boolean, ByVal IsTest As Boolean, ByVal Style As Enums.LogStyles, ByVal ErrorMsg As String)
+        If Not (Sent Or IsTest) Then Common.RaiseLog(Me, New LogEventArgs(Enums.LogLevels.Error, Style, ErrorMsg))
     End Sub
 
     Private Sub HandleLogEvent(ByVal sender As Object, ByVal e As LogEventArgs)

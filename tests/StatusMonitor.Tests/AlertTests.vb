@@ -154,6 +154,12 @@ Public Class AlertTests : Implements IDisposable
             Assert.False(Result(Of C.SendMailResult)(svc, ids(3)).Result)
             Assert.NotEmpty(Result(Of C.SendMailResult)(svc, ids(3)).ErrorMsg)
             Assert.Equal(1, Mails("Subject: Test Message from"))
+
+            ' An alert mail there fails too: that failure, not the test send's, goes to the log file and syslog.
+            Assert.DoesNotContain("Mail Failure", svc.Log())
+            Assert.True(svc.Call(Function(s) s.SetServerSettings(cur)).Result)
+            svc.Call(Function(s) s.AddTestItem(ServiceTests.Item("Gone", "10.213.0.9", TestMethods.Ping)))
+            svc.WaitFor(Function() svc.Log().Contains("Mail Failure : ") AndAlso Seen("syslog", "Mail Failure") > 0, 30, "the failed alert mail logged")
         End Using
     End Sub
 End Class

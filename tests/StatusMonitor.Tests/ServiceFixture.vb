@@ -73,8 +73,7 @@ Public Class ServiceFixture : Implements IDisposable
                 m_Starter = CType(s_Domain.CreateInstanceFromAndUnwrap(GetType(ServiceStarter).Assembly.Location, GetType(ServiceStarter).FullName), ServiceStarter)
                 m_Starter.Start()
             End If
-            If Not Poll(AddressOf TryConnect, 20) Then Assert.True(False, "console did not connect over net.tcp: " & m_Error & " log: " &
-                String.Join("", Directory.GetFiles(DataPath, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText)))
+            If Not Poll(AddressOf TryConnect, 20) Then Assert.True(False, "console did not connect over net.tcp: " & m_Error & " log: " & Log())
         Catch
             Dispose()
             Throw
@@ -118,6 +117,11 @@ Public Class ServiceFixture : Implements IDisposable
             Threading.Thread.Sleep(200)
             Return False
         End Try
+    End Function
+
+    ''' <summary> The service's log files (DataPath/LogFiles) as one text. </summary>
+    Public Function Log() As String
+        Return String.Join("", Directory.GetFiles(DataPath, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
     End Function
 
     ''' <summary> Calls the service with the console's headers (client ID, system ID, access token). </summary>

@@ -35,9 +35,8 @@ Public Class ServiceTests
             Dim n = svc.Events.Received.Count
             Threading.Thread.Sleep(1500)
             Assert.Equal(n, svc.Events.Received.Count)      ' no pulse, no callback
-            Dim log = String.Join("", Directory.GetFiles(Path.Combine(svc.DataPath, "LogFiles")).Select(AddressOf File.ReadAllText))
-            Assert.Contains("Service started", log)
-            Assert.Contains("Service stopping", log)
+            Assert.Contains("Service started", svc.Log())
+            Assert.Contains("Service stopping", svc.Log())
         End Using
     End Sub
 
