@@ -2,9 +2,10 @@ Imports System.Collections.Concurrent
 Imports StatusMonitor.Enums
 Imports StatusMonitor.Settings
 Imports Xunit
+Imports C = StatusMonitor.Contracts
 
 ''' <summary>
-''' Issue 8: the heartbeat, relay and fire panel jobs of the running service against the stand-ins of stubs/Devices on
+''' Issues 8 and 18: the heartbeat, relay, fire panel and external-supervision jobs of the running service against the stand-ins of stubs/Devices on
 ''' the test host 10.213.0.2 (network namespace smtest of tests/testhosts: needs root, as tests/run is).
 ''' </summary>
 <Collection("Service")>
@@ -91,6 +92,34 @@ Public Class DeviceTests
             Assert.Equal({CInt(FirePanelStates.Trouble), CInt(FirePanelStates.Disabled)}, units(1).StateFlags)
             Assert.Equal({CInt(FirePanelStates.Alarm)}, svc.Events.Results(a).FirePanelParams.Units.Single().StateFlags)
             svc.WaitFor(Function() svc.Events.State.AlarmCount = 1 AndAlso svc.Events.State.WarningCount = 1, 5, "one item in alarm, one in warning")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExtSupervisionInputsGiveTheResultAndAConsoleClearReachesTheBox()
+        Dim ports = {ServiceFixture.FreePort(), ServiceFixture.FreePort()}
+        Using retried As New StandIn("extsup", HOST, ports(0).ToString(), "1/3,1"),
+              failing As New StandIn("extsup", HOST, ports(1).ToString(), "1,2"),
+              svc As New ServiceFixture()
+            Dim r = svc.Call(Function(c) c.AddTestItem(ServiceTests.Item("Retried", HOST, TestMethods.ExtSupervision, ports(0)))).Item.ItemID
+            Dim f = svc.Call(Function(c) c.AddTestItem(ServiceTests.Item("Failing", HOST, TestMethods.ExtSupervision, ports(1)))).Item.ItemID
+            Dim p = svc.Call(Function(c) c.AddTestItem(ServiceTests.Item("Ping", HOST, TestMethods.Ping))).Item.ItemID
+            svc.WaitFor(Function() svc.Events.Result(r) = TestResults.ParentFailover AndAlso svc.Events.Result(f) = TestResults.ParentDown, 15, "box results")
+            Assert.Equal({3, 0}, svc.Events.Results(r).ExtSuperParams.Items.Select(Function(i) i.FailCount))
+            svc.WaitFor(Function() svc.Events.State.WarningCount = 1 AndAlso svc.Events.State.FailureCount = 1, 5, "one item in warning, one failed")
+
+            Assert.False(svc.Call(Function(c) c.RequestExtSuperClear("ping", p, New List(Of Boolean) From {True})), "no clear for a ping item")
+            Dim mark = retried.Lines.Count
+            Assert.True(svc.Call(Function(c) c.RequestExtSuperClear("clear1", r, New List(Of Boolean) From {True, False})))
+            Dim cleared As C.TestStateResult = Nothing
+            svc.WaitFor(Function()
+                            cleared = svc.Events.Received.OfType(Of Tuple(Of String, C.TestStateResult)).Select(Function(t) t.Item2).FirstOrDefault(Function(x) x.RequestID = "clear1")
+                            Return cleared IsNot Nothing
+                        End Function, 10, "NotifyClearComplete")
+            Assert.True(retried.Has("extsup clear 2,1,0", mark), "the clear reached the box")
+            Assert.True(cleared.Result, "every marked input cleared")
+            Assert.Equal({0, 0}, cleared.Item.ExtSuperParams.Items.Select(Function(i) i.FailCount))
+            svc.WaitFor(Function() svc.Events.Result(r) = TestResults.Good, 10, "all inputs normal: the item is normal")
         End Using
     End Sub
 End Class

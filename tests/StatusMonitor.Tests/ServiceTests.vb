@@ -1,4 +1,7 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.NetworkInformation
+Imports System.Text
 Imports System.Net.Sockets
 Imports System.ServiceModel
 Imports StatusMonitor.Support
@@ -6,9 +9,10 @@ Imports StatusMonitor.Client.Proxy
 Imports StatusMonitor.Enums
 Imports Xunit
 Imports C = StatusMonitor.Contracts
+Imports E = StatusMonitor.Contracts.IMonitorEvents
 
 ''' <summary>
-''' Issue 6: the service start, through the real MonitorService and a console over net.tcp. Test hosts come from
+''' Issues 6 and 18: the service start, the UDP status query, session operations and the network interface, through the real MonitorService and a console over net.tcp. Test hosts come from
 ''' tests/testhosts (run as root by tests/run): 10.213.0.2 answers ping, nothing answers at 10.213.0.9.
 ''' </summary>
 <Collection("Service")>
@@ -49,7 +53,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub LocalConsoleSavesConfigAndImportsOverThePipe()
         Using svc As New ServiceFixture(seed:=Sub(m) m.AddTestItem(Device("Cam", "10.213.0.2")), ownProcess:=True)
-            ClientHeaders.AccessToken = svc.Token : ClientHeaders.SystemID = svc.SystemID
+            ClientHeaders.AccessToken = svc.Console.Token : ClientHeaders.SystemID = svc.Console.SystemID
             Dim saved = Path.Combine(svc.DataPath, "saved.ini"), csv = Path.Combine(svc.DataPath, "import.csv")
             Dim request As New C.DownloadRequest With {.FileName = svc.Call(Function(s) s.RequestConfigDownload()).FileName}
             Dim sum = Pipe(Function(t)
@@ -69,6 +73,64 @@ Public Class ServiceTests
                 Assert.True(Pipe(Function(t) t.UploadFile(New C.UploadRequest With {.FileName = name, .CheckSum = FileValidation.GetMD5HashFromFile(csv), .DataStream = data})).UploadSucceeded)
             End Using
             Assert.Equal(1, svc.Call(Function(s) s.OpenImportFile(name)).ItemsAdded)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UdpStatusQueryIsAnsweredWithTheItemCounts()
+        Dim udpPort As Integer
+        Using svc As New ServiceFixture(Sub(s) udpPort = s.Ctrl.UDPPort),
+              query As New UdpClient(0)
+            svc.Call(Function(s) s.AddTestItem(Item("Up", "10.213.0.2", TestMethods.Ping)))
+            svc.Call(Function(s) s.AddTestItem(Item("Down", "10.213.0.9", TestMethods.Ping)))
+            svc.WaitFor(Function() svc.Events.State.NormalCount = 1 AndAlso svc.Events.State.FailureCount = 1, 20, "one item normal, one failed")
+            Dim ip = svc.Events.State.NetInfo.IPAddr
+
+            ' UDPManager's form: a 64-byte header "type,version,call ID,hops,channel", then the data: the port to answer.
+            Dim packet = Encoding.ASCII.GetBytes("15000,0,77,128,0".PadRight(64, ChrW(0)) & CType(query.Client.LocalEndPoint, IPEndPoint).Port & ChrW(0))
+            query.Send(packet, packet.Length, If(ip = "0.0.0.0", "127.0.0.1", ip), udpPort)
+            query.Client.ReceiveTimeout = 5000
+            Dim answer = query.Receive(Nothing)
+            Assert.StartsWith("15001,0,77,", Encoding.ASCII.GetString(answer, 0, 64))
+            ' main state, paused, total, unknown, normal, warning, failure, disabled, version, alarms, fire tests
+            Dim values = Encoding.ASCII.GetString(answer, 64, answer.Length - 64).TrimEnd(ChrW(0)).Split(","c)
+            Assert.Equal({"0", "2", "0", "1", "0", "1", "0"}, values.Skip(1).Take(7))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SessionOperationsReachTheConsoles()
+        Using svc As New ServiceFixture(seed:=Sub(m) m.AddTestItem(Device("Cam", "10.213.0.2"))),
+              other As New TcpConsole(svc.RemotePort, "other-console")
+            Assert.True(ServiceFixture.Poll(AddressOf other.TryConnect, 10), "a second console connects: " & other.LastError)
+            Dim paused = svc.Call(Function(s) s.SetPausedState(True))
+            Assert.True(paused.Result AndAlso paused.State.Paused, "paused")
+            svc.WaitFor(Function() other.Events.State.Paused, 5, "the other console sees the pause")
+            Assert.False(svc.Call(Function(s) s.SetPausedState(False)).State.Paused, "resumed")
+            svc.WaitFor(Function() Not other.Events.State.Paused, 5, "the other console sees the pause end")
+
+            Assert.True(svc.Call(Function(s) s.CloseAllRemotes()))
+            svc.WaitFor(Function() svc.Events.Received.Contains(NameOf(E.CloseAllRemotesRequested)) AndAlso other.Events.Received.Contains(NameOf(E.CloseAllRemotesRequested)), 5, "CloseAllRemotesRequested at both consoles")
+
+            Dim session = svc.Call(Function(s) s.CreateNewSession())
+            Assert.True(session.Result AndAlso session.State.TotalItems = 0, "a new session without the items")
+            svc.WaitFor(Function() other.Events.Received.OfType(Of Tuple(Of String, C.ServerState)).Any(Function(t) t.Item1 = NameOf(E.NewSessionCreated)), 5, "NewSessionCreated at the other console")
+            svc.WaitFor(Function() svc.Events.Received.OfType(Of C.TrackParams).Any(Function(p) p.SystemID <> svc.Console.SystemID), 5, "a new system ID in the pulse")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChosenNetInterfaceIsReadBackAfterARestart()
+        Using svc As New ServiceFixture()
+            Dim listed = svc.Call(Function(s) s.GetNetInterfaces())
+            Dim machine = NetworkInterface.GetAllNetworkInterfaces().Where(Function(n) n.NetworkInterfaceType <> NetworkInterfaceType.Loopback AndAlso n.NetworkInterfaceType <> NetworkInterfaceType.Tunnel)
+            Assert.Equal(machine.Select(Function(n) n.Id).OrderBy(Function(id) id), listed.Select(Function(n) n.ID).OrderBy(Function(id) id))
+            Assert.DoesNotContain(listed, Function(n) n.IsActive)
+
+            Dim chosen = listed.First(Function(n) n.IPAddr <> "")
+            Assert.Equal(chosen.IPAddr, svc.Call(Function(s) s.SetNetInterface(chosen.ID)).State.NetInfo.IPAddr)
+            svc.Restart()
+            Assert.Equal(chosen.ID, svc.Call(Function(s) s.GetNetInterfaces()).Single(Function(n) n.IsActive).ID)
         End Using
     End Sub
 
