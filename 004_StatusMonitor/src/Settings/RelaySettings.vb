@@ -110,7 +110,7 @@ Namespace Settings
                         For Ndx As Integer = 0 To LastNdx
                             Dim RelayA As RelayItem = Me.Items(Ndx)
                             Dim RelayB As RelayItem = DstItem.Items(Ndx)
-                            If Not RelayA.Equals(RelayB) Then
+                            If Not Object.Equals(RelayA, RelayB) Then
                                 Result = False
                                 Exit For
                             End If
@@ -136,7 +136,7 @@ Namespace Settings
                     m_Items = New List(Of StatusMonitor.Settings.RelayItem)
                 ElseIf m_Items.Count > 0 Then
                     For Each Item As RelayItem In m_Items
-                        Item.Validate(params)
+                        If Item IsNot Nothing Then Item.Validate(params)
                     Next
                 End If
             Catch ex As Exception
