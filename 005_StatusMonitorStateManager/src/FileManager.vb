@@ -1092,7 +1092,7 @@ Friend Class FileManager
                                                             Else
                                                                 ReadSettingsFile = False
                                                             End If
-                                                            If ReadSettingsFile Then
+                                                            If IsDigitString(strParts(1)) AndAlso IsDigitString(strParts(2)) Then
                                                                 SysVals.Relay.Items.Add(objRelay)
                                                             End If
                                                         End If
