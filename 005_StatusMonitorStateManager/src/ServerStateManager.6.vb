@@ -396,9 +396,11 @@ Partial Public Class ServerStateManager
                     Dim NewGuid As Guid
                     Dim ItemID As String
                     For Each CurrItem In NewItems
-                        ' Only an ID that fails to parse as a GUID is replaced, whether it is
-                        ' empty or blank or not a GUID. A valid GUID keeps its text as read.
-                        Done = Guid.TryParse(CurrItem.ItemID, NewGuid)
+                        ' An ID that fails to parse as a GUID is replaced, whether it is
+                        ' empty or blank or not a GUID, as is a GUID already used by an earlier
+                        ' item. Any other valid GUID keeps its text as read.
+                        Done = Guid.TryParse(CurrItem.ItemID, NewGuid) AndAlso
+                                   Not DupIDFile.ContainsKey(CurrItem.ItemID)
 
                         'if we get a dup GUID (or empty), keep making new
                         'GUIDs until we get one that is not in use
