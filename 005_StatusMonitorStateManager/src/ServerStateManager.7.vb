@@ -827,6 +827,8 @@ Partial Public Class ServerStateManager
 
     Public Sub StopTestResultsManager()
 
+        Dim objThread As Threading.Thread = Nothing
+
         SyncLock m_Lock
 
             Try
@@ -840,22 +842,26 @@ Partial Public Class ServerStateManager
                 Trace.WriteLine(ex.ToString)
             End Try
 
-            Try
-                'Halt the background thread
-                If m_ResultsThread IsNot Nothing Then
-                    ' The thread gets STOP_TIMEOUT (2000 ms) to exit on its own before Abort.
-                    ' The worker catches ThreadAbortException silently.
-                    If m_ResultsThread.IsAlive AndAlso
-                    Not m_ResultsThread.Join(STOP_TIMEOUT) Then
-                        m_ResultsThread.Abort()
-                    End If
-                    m_ResultsThread = Nothing
+            objThread = m_ResultsThread
+            m_ResultsThread = Nothing
+        End SyncLock
+
+        Try
+            'Halt the background thread
+            If objThread IsNot Nothing Then
+                ' The thread gets STOP_TIMEOUT (2000 ms) to exit on its own before Abort.
+                ' The worker catches ThreadAbortException silently.
+                If objThread.IsAlive AndAlso
+                Not objThread.Join(STOP_TIMEOUT) Then
+                    objThread.Abort()
                 End If
+            End If
 
-            Catch ex As Exception
-                Trace.WriteLine(ex.ToString)
-            End Try
+        Catch ex As Exception
+            Trace.WriteLine(ex.ToString)
+        End Try
 
+        SyncLock m_Lock
             Try
                 'Clear out exessive items
                 If m_ResultsQueue IsNot Nothing Then m_ResultsQueue.Clear()
