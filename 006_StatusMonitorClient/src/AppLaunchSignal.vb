@@ -238,7 +238,9 @@ Class AppLaunchSignal
                 ' Between closing and re-creating the server no listener exists, so a
                 ' SendLaunchSignal during this 500 ms pause fails to connect and returns False.
                 Thread.Sleep(CONNECT_TIMEOUT)
-                BeginWaitForLaunch()
+                SyncLock m_PipeLock
+                    If Me.m_Disposed = False Then BeginWaitForLaunch()
+                End SyncLock 'm_PipeLock
             End If
         End Try
 
