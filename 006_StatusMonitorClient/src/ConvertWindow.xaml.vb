@@ -234,7 +234,7 @@ Partial Friend Class ConvertWindow
 
             ' Ask the user to confirm the conversion.
             question = "Convert all selected items to the '" & cboItem.ItemDesc & "' method?"
-            If MsgBox(question, MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question,
+            If MsgBox(question, MsgBoxStyle.YesNo Or MsgBoxStyle.Question,
                       "Convert Items") <> MsgBoxResult.Yes Then
                 Return
             End If
