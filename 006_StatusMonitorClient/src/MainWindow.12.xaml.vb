@@ -154,7 +154,7 @@ Partial Friend Class MainWindow
 							ans = CType(MsgBoxResult.Yes, MsgBoxResult)
 						Else
 							ans = CType(
-								MsgBox("Disable testing of the '" & di.Title & "' item?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, "Disable Item"), 
+								MsgBox("Disable testing of the '" & di.Title & "' item?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Disable Item"), 
 								MsgBoxResult)
 						End If
 
