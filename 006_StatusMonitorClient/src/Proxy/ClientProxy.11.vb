@@ -156,7 +156,7 @@ Namespace Proxy
                             ' a couple of quick notes... the use of string functions 
                             ' the use of byte/char issues, etc. etc. can cause problems in some
                             ' cases, these rules will have to be clarified in the future
-                            sStartCurrent = myEndpoint.Address.AbsoluteUri
+                            sStartCurrent = myEndpoint.Address.GetComponents(System.UriComponents.Scheme Or System.UriComponents.StrongAuthority Or System.UriComponents.PathAndQuery Or System.UriComponents.Fragment, System.UriFormat.UriEscaped)
                             sStartNew = STR_StartCompare & myEndpoint.Address.Host & STR_Delimiter & myEndpoint.Address.Port & STR_EndCompare
                             ' If the configured address text does not start with that prefix, the
                             ' first endpoint with this name ends the search. The result is False
