@@ -391,6 +391,10 @@ Namespace Proxy
                                         Result = False
                                         CheckFailures = True
                                     End Try
+                                    If (rangeHashes Is Nothing) Then
+                                        Result = False
+                                        CheckFailures = True
+                                    End If
                                     If (rangeHashes Is Nothing = False) Then
                                         If (rangeHashes.Count > 0) Then
                                             'Identify items that need to be updated.
