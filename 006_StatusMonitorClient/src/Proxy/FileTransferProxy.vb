@@ -40,6 +40,7 @@ Namespace Proxy
         Private m_SessionInfo As SessionInfo = Nothing
         Private m_Client As IFileTransferService = Nothing
         Private m_Factory As ChannelFactory(Of IFileTransferService) = Nothing
+        Private m_InUse As Boolean = False
 
 #End Region
 
@@ -152,6 +153,17 @@ Namespace Proxy
                 Return ClientIsOpen
             End Try
 
+        End Function
+
+        ''' <summary>Claim the proxy for one transfer if no other transfer holds it</summary>
+        ''' <returns></returns>
+        ''' <remarks></remarks>
+        Private Function TryBeginTransfer() As Boolean
+            SyncLock m_ClientLock
+                If m_InUse OrElse ClientIsOpen() Then Return False
+                m_InUse = True
+                Return True
+            End SyncLock
         End Function
 
         ''' <summary>Close down any active connection</summary>
@@ -378,7 +390,7 @@ Namespace Proxy
 
             ' A call made while a channel is already open does nothing and returns False, so only
             ' one transfer runs per instance.
-            If Not ClientIsOpen() Then
+            If TryBeginTransfer() Then
 
                 Try
 
@@ -435,6 +447,9 @@ Namespace Proxy
                     ' path, success or failure.
                     CloseConnection()
                     RemoveFile(strTemp)
+                    SyncLock m_ClientLock
+                        m_InUse = False
+                    End SyncLock
                 End Try
 
             End If  'Client needs to be closed
@@ -463,7 +478,7 @@ Namespace Proxy
 
             ' As in DownloadFile, nothing is sent while a channel is open, and the caller gets an
             ' empty UploadResponse.
-            If Not ClientIsOpen() Then
+            If TryBeginTransfer() Then
 
                 ' The checksum is taken before connecting. A blank hash means no connection is
                 ' made, and an exception ends in the catch below with the default response.
@@ -502,6 +517,9 @@ Namespace Proxy
                     Trace.WriteLine(ex.ToString)
                 Finally
                     CloseConnection()
+                    SyncLock m_ClientLock
+                        m_InUse = False
+                    End SyncLock
                 End Try
 
             End If  'Client needs to be closed
