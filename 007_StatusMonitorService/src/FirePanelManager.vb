@@ -401,8 +401,10 @@ Friend Class FirePanelManager : Implements IDisposable
                 '************************************************************
 
                 Me.SynchTestList()
-                If Me.m_FreshStartAll Then Me.PrepareForFreshStart()
-                Me.ProcessTestItems()
+                SyncLock Me.m_MainLock
+                    If Me.m_FreshStartAll Then Me.PrepareForFreshStart()
+                    Me.ProcessTestItems()
+                End SyncLock
 
                 '************************************************************
                 'Insert common code here to stop the timer if number of
@@ -638,7 +640,7 @@ Friend Class FirePanelManager : Implements IDisposable
                         End If
                     End If
                 Catch ex As Exception
-
+                    Trace.WriteLine(ex.ToString)
                 End Try
             Loop
 
@@ -679,78 +681,83 @@ Friend Class FirePanelManager : Implements IDisposable
             NewItems = New HashSet(Of String)
             If Me.m_Disposed Then Return Success
 
-            Try
-                'this clears out old ones when changing between tracker groups
-                If Me.m_TestItems.Count > 0 Then
-                    ' Keys are gathered first and removed afterward, because the dictionary
-                    ' cannot change while it is being enumerated.
-                    RemoveList = New List(Of String)
-                    KeyList = Me.m_TestItems.GetEnumerator
-                    Do While KeyList.MoveNext And Not Me.m_Disposed
-                        MyItem = KeyList.Current
-                        CurrentKey = MyItem.Key
-                        If Not ItemList.ContainsKey(CurrentKey) Then
-                            RemoveList.Add(CurrentKey)
-                        End If
-                    Loop
-                    For Each CurrentKey In RemoveList
-                        Try
-                            PingItem = Nothing
-                            If Me.m_TestItems.TryGetValue(CurrentKey, PingItem) Then
-                                Me.m_TestItems.Remove(CurrentKey)
-                                If PingItem IsNot Nothing Then PingItem.Dispose()
+            ' The item list is changed under the lock, so StartManager, StopManager and Dispose never
+            ' meet it half changed. The state manager's calls above stay outside the lock: it raises
+            ' events that take this lock while it holds its own.
+            SyncLock Me.m_MainLock
+                Try
+                    'this clears out old ones when changing between tracker groups
+                    If Me.m_TestItems.Count > 0 Then
+                        ' Keys are gathered first and removed afterward, because the dictionary
+                        ' cannot change while it is being enumerated.
+                        RemoveList = New List(Of String)
+                        KeyList = Me.m_TestItems.GetEnumerator
+                        Do While KeyList.MoveNext And Not Me.m_Disposed
+                            MyItem = KeyList.Current
+                            CurrentKey = MyItem.Key
+                            If Not ItemList.ContainsKey(CurrentKey) Then
+                                RemoveList.Add(CurrentKey)
                             End If
-                        Catch ex As Exception
-                            Success = False
-                            Trace.WriteLine(ex.ToString)
-                        End Try
-                    Next
-                End If
-
-                If ItemList.Count > 0 Then
-                    ItemEnum = ItemList.GetEnumerator
-                    Do While ItemEnum.MoveNext And Not Me.m_Disposed
-                        Try
-                            With ItemEnum.Current.Value
-                                ItemID = .ItemID
-                                Remote = .IPAddr
-                                Port = .Port
-                            End With
-
-                            PingItem = Nothing
-                            ' Entries with a blank ID are skipped and never get a test.
-                            If Not String.IsNullOrWhiteSpace(ItemID) Then
-                                If Me.m_TestItems.TryGetValue(ItemID, PingItem) Then
-                                    ' An existing item whose remote changed is retargeted in
-                                    ' place. It is not replaced, so its dictionary entry stays
-                                    ' the same.
-                                    If Not PingItem.Client.RemoteMatches(Remote, Port) Then
-                                        PingItem.Client.SetConnectValues(Remote, Port, Me.m_LocalIP)
-                                        PingItem.InitRuntime() 'close current connection and reset runtime flags
-                                    End If
-                                Else
-                                    PingItem = New FirePanelTest(ItemID, Remote, Port, Me.m_LocalIP)
-                                    Me.m_TestItems.Add(ItemID, PingItem)
-                                    NewItems.Add(ItemID)
+                        Loop
+                        For Each CurrentKey In RemoveList
+                            Try
+                                PingItem = Nothing
+                                If Me.m_TestItems.TryGetValue(CurrentKey, PingItem) Then
+                                    Me.m_TestItems.Remove(CurrentKey)
+                                    If PingItem IsNot Nothing Then PingItem.Dispose()
                                 End If
-                            End If
-                        Catch ex As Exception
-                            Success = False
-                            Trace.WriteLine(ex.ToString)
-                        End Try
-                    Loop
-                End If
-            Catch ex As Exception
-                Success = False
-                Trace.WriteLine(ex.ToString)
-            Finally
-                ' The ID is saved only if every step succeeded. Any failure makes the next
-                ' tick sync again.
-                If Success Then Me.m_TrackerID = NewID 'save current master group
-                ' This runs even after a failure, so items that were added still get staggered
-                ' start times.
-                If NewItems.Count > 0 Then Me.PrepareForFreshStart(NewItems)
-            End Try
+                            Catch ex As Exception
+                                Success = False
+                                Trace.WriteLine(ex.ToString)
+                            End Try
+                        Next
+                    End If
+
+                    If ItemList.Count > 0 Then
+                        ItemEnum = ItemList.GetEnumerator
+                        Do While ItemEnum.MoveNext And Not Me.m_Disposed
+                            Try
+                                With ItemEnum.Current.Value
+                                    ItemID = .ItemID
+                                    Remote = .IPAddr
+                                    Port = .Port
+                                End With
+
+                                PingItem = Nothing
+                                ' Entries with a blank ID are skipped and never get a test.
+                                If Not String.IsNullOrWhiteSpace(ItemID) Then
+                                    If Me.m_TestItems.TryGetValue(ItemID, PingItem) Then
+                                        ' An existing item whose remote changed is retargeted in
+                                        ' place. It is not replaced, so its dictionary entry stays
+                                        ' the same.
+                                        If Not PingItem.Client.RemoteMatches(Remote, Port) Then
+                                            PingItem.Client.SetConnectValues(Remote, Port, Me.m_LocalIP)
+                                            PingItem.InitRuntime() 'close current connection and reset runtime flags
+                                        End If
+                                    Else
+                                        PingItem = New FirePanelTest(ItemID, Remote, Port, Me.m_LocalIP)
+                                        Me.m_TestItems.Add(ItemID, PingItem)
+                                        NewItems.Add(ItemID)
+                                    End If
+                                End If
+                            Catch ex As Exception
+                                Success = False
+                                Trace.WriteLine(ex.ToString)
+                            End Try
+                        Loop
+                    End If
+                Catch ex As Exception
+                    Success = False
+                    Trace.WriteLine(ex.ToString)
+                Finally
+                    ' The ID is saved only if every step succeeded. Any failure makes the next
+                    ' tick sync again.
+                    If Success Then Me.m_TrackerID = NewID 'save current master group
+                    ' This runs even after a failure, so items that were added still get staggered
+                    ' start times.
+                    If NewItems.Count > 0 Then Me.PrepareForFreshStart(NewItems)
+                End Try
+            End SyncLock
 
         Catch ex As Exception
             Success = False
