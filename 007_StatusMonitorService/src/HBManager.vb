@@ -729,11 +729,13 @@ Implements IDisposable
          If (buffer IsNot Nothing) AndAlso ((NumBytes >= PACKET_SIZE) And (buffer.Length >= PACKET_SIZE)) Then
             strItemID = Encoding.ASCII.GetString(buffer, DATA_OFFSET, DATA_SIZE)
             strItemID = TrimToNull(strItemID)
-            If (m_TestItems.TryGetValue(strItemID, objTestItem)) Then
-               If (objTestItem IsNot Nothing) Then
-                  objTestItem.GotResponse = True
+            SyncLock m_TestItems
+               If (m_TestItems.TryGetValue(strItemID, objTestItem)) Then
+                  If (objTestItem IsNot Nothing) Then
+                     objTestItem.GotResponse = True
+                  End If
                End If
-            End If
+            End SyncLock
          End If
       Catch ex As ThreadAbortException
       Catch ex As Exception
@@ -925,7 +927,9 @@ Implements IDisposable
                         If (Not dictCurrent.ContainsKey(strKey)) Then lstRemoved.Add(strKey)
                      End While
                      For Each strKey In lstRemoved
-                        If (m_TestItems.Remove(strKey)) Then blnChanged = True
+                        SyncLock m_TestItems
+                           If (m_TestItems.Remove(strKey)) Then blnChanged = True
+                        End SyncLock
                      Next
                   End If
 
@@ -949,7 +953,9 @@ Implements IDisposable
                                  End If
                               Else
                                  TestObj = New HeartbeatTest(strKey, strNewAddr)
-                                 m_TestItems.Add(strKey, TestObj)
+                                 SyncLock m_TestItems
+                                    m_TestItems.Add(strKey, TestObj)
+                                 End SyncLock
                                  hsFresh.Add(strKey)
                                  blnChanged = True
                               End If
