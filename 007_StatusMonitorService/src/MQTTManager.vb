@@ -66,6 +66,7 @@ Friend Class MQTTManager
 
     Private m_Disposed As Boolean
     Private m_MainLock As Object
+    Private ReadOnly m_StartLock As New Object
     Private m_SettingsLock As Object
     Private m_ConnectMsg As String
     Private m_LastWillMsg As String
@@ -515,39 +516,41 @@ Friend Class MQTTManager
             'Set the return value
             ReturnVal = True
 
-            'Check for a NULL task or if the process was never started or has exited
-            Dim DoStart As Boolean = False
-            ' A task that has ended must be cleaned up by StopManager before a new one is started.
-            If m_WorkTask Is Nothing Then
-                DoStart = True
-            ElseIf Not WorkTaskIsActive() Then
-                'The task exists, but has stopped - stop the manager so it can be started fresh
-                'The true was set to ensure the process has terminated
-                StopManager()
-                DoStart = True
-            End If
+            SyncLock m_StartLock
+                'Check for a NULL task or if the process was never started or has exited
+                Dim DoStart As Boolean = False
+                ' A task that has ended must be cleaned up by StopManager before a new one is started.
+                If m_WorkTask Is Nothing Then
+                    DoStart = True
+                ElseIf Not WorkTaskIsActive() Then
+                    'The task exists, but has stopped - stop the manager so it can be started fresh
+                    'The true was set to ensure the process has terminated
+                    StopManager()
+                    DoStart = True
+                End If
 
-            'Check if the process needs to be started or if the caller asked to start fresh
-            If DoStart Or StartFresh Then
-                SyncLock m_MainLock
-                    'Set to make sure it is clear
-                    m_StopSignal.Reset()
-                    ' A refresh left over from before the start is discarded. The new worker reads
-                    ' current settings at startup anyway.
-                    m_RefreshSignal.Reset()
+                'Check if the process needs to be started or if the caller asked to start fresh
+                If DoStart Or StartFresh Then
+                    SyncLock m_MainLock
+                        'Set to make sure it is clear
+                        m_StopSignal.Reset()
+                        ' A refresh left over from before the start is discarded. The new worker reads
+                        ' current settings at startup anyway.
+                        m_RefreshSignal.Reset()
 
-                    'Clear the queues
-                    ClearAllQueuedItems()
-                End SyncLock
-            End If
+                        'Clear the queues
+                        ClearAllQueuedItems()
+                    End SyncLock
+                End If
 
-            'Check to see if it is to be started
-            If DoStart Then
-                ' Task.Run with a function returning Task unwraps it. m_WorkTask therefore
-                ' completes only when ProcessMQTT has fully finished, and the Wait in StopManager
-                ' relies on that.
-                m_WorkTask = System.Threading.Tasks.Task.Run(Function() ProcessMQTT())
-            End If
+                'Check to see if it is to be started
+                If DoStart Then
+                    ' Task.Run with a function returning Task unwraps it. m_WorkTask therefore
+                    ' completes only when ProcessMQTT has fully finished, and the Wait in StopManager
+                    ' relies on that.
+                    m_WorkTask = System.Threading.Tasks.Task.Run(Function() ProcessMQTT())
+                End If
+            End SyncLock
 
             'Return result
             Return ReturnVal
