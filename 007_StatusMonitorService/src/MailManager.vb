@@ -985,6 +985,22 @@ Friend Class MailManager
 
    End Sub 'DestroyMailClient
 
+   Private Sub DestroyStatusData(ByRef StatusData As SendMailData)
+
+      Try
+         If (StatusData IsNot Nothing) Then
+            If (StatusData.DoneSignal IsNot Nothing) Then StatusData.DoneSignal.Dispose()
+            If (StatusData.CancelToken IsNot Nothing) Then StatusData.CancelToken.Dispose()
+         End If 'If (StatusData IsNot Nothing)
+
+      Catch ex As Exception
+         'Eat the exception
+      Finally
+         StatusData = Nothing
+      End Try 'Try
+
+   End Sub 'DestroyStatusData
+
    ''' <summary>
    ''' Picks up all items to be sent
    ''' </summary>
@@ -1146,7 +1162,10 @@ Friend Class MailManager
                   If Not (Me.m_Stopped) And (MailClient IsNot Nothing) Then
 
                      'Initialize fresh status data for the second pass
-                     If Counter > 1 Then StatusData = New SendMailData(MsgID, IsTestMessage)
+                     If Counter > 1 Then
+                        If (SendTask Is Nothing) Then Me.DestroyStatusData(StatusData)
+                        StatusData = New SendMailData(MsgID, IsTestMessage)
+                     End If 'If Counter > 1
 
                      'Attempt to start a send task
                      ReDim HandleList(If(IsTestMessage, 2, 1))
@@ -1207,6 +1226,9 @@ Friend Class MailManager
             End If 'If (IsTestMessage) Or
 
          End If 'If Not (Success)
+
+         'Release the status signals once no send task still holds them
+         If (SendTask Is Nothing) Then Me.DestroyStatusData(StatusData)
 
          'Clean up as we leave
          If (MailMsg IsNot Nothing) Then
