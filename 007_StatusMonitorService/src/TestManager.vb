@@ -214,6 +214,11 @@ Friend Class TestManager
                 If (disposing) Then
                     'managed resources...
                     StopMonitor(True)
+                    m_StopSignal.Close()
+                    For i As Integer = 0 To NUM_PROCESS_THREADS - 1
+                        m_AvailThreads(i).Close()
+                        m_WakeSignals(i).Close()
+                    Next
 
                 End If
             End If
@@ -326,6 +331,7 @@ Friend Class TestManager
 
                 Catch ex2 As Exception
 
+                    Trace.WriteLine(ex2.ToString())
                     'added 1/8/2014
                     'unexpected error in process loop - this is a big problem...
 
@@ -1960,6 +1966,16 @@ Friend Class TestManager
 
             Return ReturnParams
 
+        Finally
+
+            If (ListParams IsNot Nothing) Then
+                For Each param As TestParams In ListParams
+                    If (param.WaitSignal IsNot Nothing) Then
+                        param.WaitSignal.Close()
+                    End If
+                Next
+            End If
+
         End Try
 
     End Function
@@ -2185,6 +2201,7 @@ Friend Class TestManager
 
                     'get data
                     UsedPrms.ItemResult = m_UDPManager.EndSendMonitorRequest(UsedPrms.ar, TxResult)
+                    UsedPrms.AbortSignal.Close()
                     ' End is called whether the wait completed or not. After a timeout or stop,
                     ' the abort signal has already been raised. ItemResult False leaves the result
                     ' at Down.
@@ -2471,7 +2488,7 @@ Friend Class TestManager
         Dim ActionItem As TestServer
         Dim LogStr As String
         Dim TestRes As ResultParams
-        Dim DoneEvent As ManualResetEvent
+        Dim DoneEvent As ManualResetEvent = Nothing
         Dim SendParams As UDPManager.SendArguments
 
         Try
@@ -2528,6 +2545,10 @@ Friend Class TestManager
 
         Finally
 
+            If (DoneEvent IsNot Nothing) Then
+                DoneEvent.Close()
+            End If
+
             ' Callers always get a result object that carries the RequestID, even after an error,
             ' a stop or a refused clear.
             If (ReturnResult Is Nothing) Then
@@ -2580,6 +2601,7 @@ Friend Class TestManager
 
                     'get data
                     UsedPrms.ItemResult = m_UDPManager.EndExtSuperRequest(UsedPrms.ar, TxResult)
+                    UsedPrms.AbortSignal.Close()
                     UsedPrms.ItemDone = True
 
                     'end request
