@@ -193,6 +193,8 @@ Protected Overridable Sub Dispose(disposing As Boolean)
          m_Disposed = True
          If disposing Then
             StopClient()       ' Kill any spawned threads
+            m_StopSignal.Close()
+            m_RequestStore.CloseSignals()
          End If
       End If
    Catch ex As Exception
@@ -1298,7 +1300,7 @@ Private Function SendRequestMessage(SendArgs As SendArguments, Packet() As Byte,
 
             ' Now wait for the answer
             Signals(0) = m_StopSignal                          ' 0: UDPManager object is shutting down
-            Signals(1) = SendArgs.AbortSignal                  ' 1: Caller can abort waiting for a response
+            Signals(1) = If(SendArgs.AbortSignal, m_StopSignal) ' 1: Caller can abort waiting for a response
             Signals(2) = RespObj.DataSignal                    ' 2: UDPResponse object has received its response data
 
             ' Wait for the response, a caller abort, or shutdown until the timeout
@@ -1498,6 +1500,15 @@ Private Class RequestStore
 
    End Function
 
+   Public Sub CloseSignals()
+      Try
+         m_DataSignal.Close()
+         m_StopSignal.Close()
+      Catch ex As Exception
+         Trace.WriteLine(ex.ToString)
+      End Try
+   End Sub
+
    Public Function InitializeWait() As Boolean
    ' =============================================================================
    '  Summary:  Clear the store and prepare to receive requests or stop
@@ -1631,6 +1642,9 @@ Private Class ResponseStore
 
       Try
          SyncLock m_Lock
+            For Each Item As UDPResponse In m_Store.Values
+               If Item.DataSignal IsNot Nothing Then Item.DataSignal.Close()
+            Next
             m_Store.Clear()
          End SyncLock
          Return True
@@ -1688,6 +1702,7 @@ Private Class ResponseStore
          If (CallID IsNot Nothing) AndAlso (CallID.Length > 0) Then
             SyncLock m_Lock
                If m_Store.ContainsKey(CallID) Then
+                  If m_Store(CallID).DataSignal IsNot Nothing Then m_Store(CallID).DataSignal.Close()
                   If Not m_Store.Remove(CallID) Then
                      bVal = False               ' flag failure
                   End If
