@@ -27,7 +27,7 @@ Partial Friend Class MainWindow
             ' Exiting is only offered while m_Active is False; otherwise the click is ignored
             ' with no prompt.
             If (Not m_Active) Then
-                If (MsgBox("Are you sure you want to exit the remote session?", MsgBoxStyle.Critical Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Exit Remote Session") = MsgBoxResult.Yes) Then Application.Current.Shutdown()
+                If (MsgBox("Are you sure you want to exit the remote session?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Exit Remote Session") = MsgBoxResult.Yes) Then Application.Current.Shutdown()
             End If
         Catch ex As Exception
             Trace.WriteLine(ex.ToString)

@@ -20,7 +20,7 @@ Partial Class MainWindow
                 Dim Prompted As Boolean = False
                 If Which = PortTypes.Remote Then _
                     Prompted = (MsgBox("This tool may disconnect during activation.  Do you want to continue?", _
-                                    MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.Critical Or MsgBoxStyle.DefaultButton2, _
+                                    MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, _
                                     "Activate Remote Access") <> MsgBoxResult.Yes)
                 ' Repeats the call until HandleProxyResult returns True; a declined Remote prompt
                 ' leaves Prompted True, so nothing is sent.
@@ -73,7 +73,7 @@ Partial Class MainWindow
                     ' DefaultButton2 makes No the default, so pressing Enter does not confirm.
                     Dim Prompted As Boolean = _
                         (MsgBox(String.Format("All remote clients{0} will be disconnected.  Do you want to continue?", Message), _
-                                MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.Critical Or MsgBoxStyle.DefaultButton2, _
+                                MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, _
                                 "Disconnect All Remote Clients") <> MsgBoxResult.Yes)
                     Do While Not Prompted
                         Me.Cursor = Cursors.Wait
@@ -117,7 +117,7 @@ Partial Class MainWindow
     Private Async Sub PromptToEnableHeartbeat()
         Try
             If MsgBox("Heartbeat Testing is recommended for the current configuration.  Do you want to enable it now?", _
-                        MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.Critical, _
+                        MsgBoxStyle.YesNo Or MsgBoxStyle.Question, _
                         "Enable Heartbeat Testing") <> MsgBoxResult.Yes Then Exit Try
             Await Me.SetHeartbeatEnabled(True)
         Catch ex As Exception

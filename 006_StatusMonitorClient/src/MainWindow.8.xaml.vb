@@ -28,7 +28,7 @@ Partial Class MainWindow
                         Await m_Proxy.CheckPasswordAsync(Me)
 
                     If PasswordStatus = ProxySupport.PasswordResults.Valid Then
-                        If MsgBox("Delete '" & ClientDev.Title & "' from the list?", MsgBoxStyle.Question Or MsgBoxStyle.Critical Or MsgBoxStyle.YesNo, "Delete Item") = MsgBoxResult.Yes Then
+                        If MsgBox("Delete '" & ClientDev.Title & "' from the list?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Delete Item") = MsgBoxResult.Yes Then
                             ' The call repeats until HandleProxyResult reports the answer handled.
                             ' A handled failure ends the loop with the method still returning
                             ' False.
@@ -133,7 +133,7 @@ Partial Class MainWindow
                 Else
                     ' DefaultButton2 makes No the default for this destructive choice.
                     intResult = MsgBox("Are you sure you want to disable Heartbeat Testing?", MsgBoxStyle.YesNo Or
-                                        MsgBoxStyle.Critical Or MsgBoxStyle.DefaultButton2 Or MsgBoxStyle.Question,
+                                        MsgBoxStyle.DefaultButton2 Or MsgBoxStyle.Question,
                                         "Disable Heartbeat Testing")
                 End If
 
