@@ -109,4 +109,34 @@ Public Class StateManagerTests : Implements IDisposable
             Assert.Equal("Door", item.Title)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub FlawedFilesStillLoadEveryRelayAndItem()
+        Dim camID, doorID As String
+        Using m = Manager(m_Dir)
+            m.InitializeFromFiles()
+            camID = m.AddTestItem(Device("Cam", "192.0.2.10")).Item.ItemID
+            doorID = m.AddTestItem(Device("Door", "192.0.2.11")).Item.ItemID
+            Dim s = m.GetServerSettings()
+            s.Relay.Items.Add(New RelayItem With {.IPAddr = "192.0.2.30", .Port = 4099, .RelayNum = 1})
+            Assert.True(m.SetServerSettings(s).Result)
+        End Using
+        ' A settings file with a bad value ahead of the relay lines (written with the state
+        ' manager's own CryptoFile, a Friend class), and a status file whose two items carry the
+        ' same ID.
+        Dim crypto = Activator.CreateInstance(GetType(ServerStateManager).Assembly.GetType("StatusMonitor.StateManager.CryptoFile"), "phrase-one")
+        Dim text As String = Nothing
+        Dim settingsFile = Path.Combine(m_Dir, "MonitorSettings.ini")
+        Assert.True(crypto.DecryptFromFile(settingsFile, text))
+        Assert.True(crypto.EncryptToFile(settingsFile, "devicetimeout=soon" & vbCrLf & text))
+        Dim statusFile = Path.Combine(m_Dir, "VIPStatusMonitor.ini")
+        File.WriteAllText(statusFile, File.ReadAllText(statusFile).Replace(doorID, camID))
+        Using m = Manager(m_Dir)
+            m.InitializeFromFiles()
+            Assert.Equal("192.0.2.30", Assert.Single(m.GetServerSettings().Relay.Items).IPAddr)
+            Dim items = m.GetAllItems()
+            Assert.Equal({"Cam", "Door"}, items.Select(Function(i) i.Title).OrderBy(Function(t) t))
+            Assert.Equal(2, items.Select(Function(i) i.ItemID).Distinct().Count())
+        End Using
+    End Sub
 End Class
