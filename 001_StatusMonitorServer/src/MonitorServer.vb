@@ -1096,7 +1096,7 @@ Imports System.ServiceModel
             ' False means nothing was started: the ItemID is unknown, the test method does not
             ' allow these params, or no flag is True.
             If RefItem IsNot Nothing Then
-                'System Issue: 145  Only allow clearing this way for the correct method types
+                'Only allow clearing this way for the correct method types
                 If MonitorDataItems.TestBase.MethodAllowsExtSuperParams(RefItem.TestMethod) Then
                     'Issue Event To Perform Additional Super Clear Functions
                     If ClearFlags IsNot Nothing AndAlso ClearFlags.Count > 0 AndAlso ClearFlags.Contains(True) Then
@@ -1147,7 +1147,7 @@ Imports System.ServiceModel
                 If CanProcess Then
                     'Merge the server ID into the mail sys ID prior to validation
                     ServerParams = m_State.GetServerParams()
-                    'Fix to Issue #26  (Make sure the sysid gets validated with the server id here)
+                    'Make sure the sysid gets validated with the server id here
                     CheckMailSettings.Validate(ServerParams)
                     'Build Event Args
                     EventArgs = New MonitorDataItems.TestMailEventArgs
@@ -1182,7 +1182,7 @@ Imports System.ServiceModel
 
                 'Merge the server ID into the sys ID prior to validation
                 ServerParams = m_State.GetServerParams()
-                'Fix to Issue #26  (Make sure the sysid gets validated with the server id here)
+                'Make sure the sysid gets validated with the server id here
                 CheckMQTTSettings.Validate(ServerParams)
                 'Build Event Args
                 EventArgs = New MonitorDataItems.TestMQTTEventArgs
@@ -1237,7 +1237,7 @@ Imports System.ServiceModel
 
                 'MERGE THE SERVER ID INTO THE SYS ID PRIOR TO VALIDATION
                 ServerParams = m_State.GetServerParams()
-                'Fix to Issue #26  (Make sure the sysid gets validated with the server id here)
+                'Make sure the sysid gets validated with the server id here
                 CheckVAlertSettings.Validate(ServerParams)
                 'BUILD EVENT ARGS
                 EventArgs = New MonitorDataItems.TestVAlertEventArgs

@@ -8,7 +8,7 @@ Imports Xunit
 Imports C = StatusMonitor.Contracts
 
 ''' <summary>
-''' Issue 7: alerts and the console's test sends through the started service, to peers on this machine: mail to
+''' Alerts and the console's test sends through the started service, to peers on this machine: mail to
 ''' Debian's aiosmtpd (a Maildir), V-Alert to stubs/VAlert (HTTPS on localhost; its certificate is trusted in Mono's
 ''' user store, ~/.config/.mono/new-certs/Trust, while a test runs), MQTT to mosquitto (watched by mosquitto_sub),
 ''' syslog to a UDP listener on 127.0.0.1:514. Settings: failures only (mail without send on normal, syslog level
