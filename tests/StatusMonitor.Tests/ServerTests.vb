@@ -13,14 +13,14 @@ Imports E = StatusMonitor.Contracts.IMonitorEvents
 ''' <summary> The console's callback side; the tests need none of the events. </summary>
 <CallbackBehavior(UseSynchronizationContext:=False, ConcurrencyMode:=ConcurrencyMode.Multiple)>
 Public Class IgnoredEvents : Implements E
-    Public Sub A() Implements E.CloseAllRemotesRequested : End Sub
-    Public Sub B(o As C.ServerState) Implements E.ConfigFileOpened, E.MultiItemsChanged, E.NewSessionCreated, E.ServerStateChanged : End Sub
-    Public Sub D(o As C.TestStateResult) Implements E.NotifyClearComplete, E.TestItemAdded, E.TestItemModified, E.TestItemRemoved, E.TestItemStateChanged : End Sub
-    Public Sub F(o As C.TestMultiResult) Implements E.MultiStateChanged : End Sub
-    Public Sub G(o As C.SendMailResult) Implements E.SendMailComplete : End Sub
-    Public Sub H(o As C.SendMQTTResult) Implements E.SendMQTTComplete : End Sub
-    Public Sub I(o As C.SendVAlertResult) Implements E.SendVAlertComplete : End Sub
-    Public Sub J(o As C.TrackParams) Implements E.ServerPulse : End Sub
+    Public Sub CloseAllRemotesRequested() Implements E.CloseAllRemotesRequested : End Sub
+    Public Sub ServerStateEvent(o As C.ServerState) Implements E.ConfigFileOpened, E.MultiItemsChanged, E.NewSessionCreated, E.ServerStateChanged : End Sub
+    Public Sub TestItemEvent(o As C.TestStateResult) Implements E.NotifyClearComplete, E.TestItemAdded, E.TestItemModified, E.TestItemRemoved, E.TestItemStateChanged : End Sub
+    Public Sub MultiStateChanged(o As C.TestMultiResult) Implements E.MultiStateChanged : End Sub
+    Public Sub SendMailComplete(o As C.SendMailResult) Implements E.SendMailComplete : End Sub
+    Public Sub SendMQTTComplete(o As C.SendMQTTResult) Implements E.SendMQTTComplete : End Sub
+    Public Sub SendVAlertComplete(o As C.SendVAlertResult) Implements E.SendVAlertComplete : End Sub
+    Public Sub ServerPulse(o As C.TrackParams) Implements E.ServerPulse : End Sub
 End Class
 
 ''' <summary>

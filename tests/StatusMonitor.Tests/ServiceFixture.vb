@@ -266,37 +266,37 @@ Public Class ServiceEvents : Implements E
         Next
     End Sub
 
-    Public Sub A() Implements E.CloseAllRemotesRequested
+    Public Sub CloseAllRemotesRequested() Implements E.CloseAllRemotesRequested
         Add(NameOf(E.CloseAllRemotesRequested), Nothing)
     End Sub
-    Public Sub B(o As C.ServerState) Implements E.ConfigFileOpened, E.MultiItemsChanged, E.ServerStateChanged
+    Public Sub ServerStateEvent(o As C.ServerState) Implements E.ConfigFileOpened, E.MultiItemsChanged, E.ServerStateChanged
         Add(o, o)
     End Sub
-    Public Sub N(o As C.ServerState) Implements E.NewSessionCreated
+    Public Sub NewSessionCreated(o As C.ServerState) Implements E.NewSessionCreated
         Add(Tuple.Create(NameOf(E.NewSessionCreated), o), o)
     End Sub
-    Public Sub D(o As C.TestStateResult) Implements E.TestItemAdded, E.TestItemModified, E.TestItemStateChanged
+    Public Sub TestItemEvent(o As C.TestStateResult) Implements E.TestItemAdded, E.TestItemModified, E.TestItemStateChanged
         Add(o, o.State, New C.ResultParams With {.ItemID = o.Item.ItemID, .Result = o.Item.Result, .FirePanelParams = o.Item.FirePanelParams, .ExtSuperParams = o.Item.ExtSuperParams})
     End Sub
-    Public Sub R(o As C.TestStateResult) Implements E.TestItemRemoved
+    Public Sub TestItemRemoved(o As C.TestStateResult) Implements E.TestItemRemoved
         Add(o, o.State)
     End Sub
-    Public Sub K(o As C.TestStateResult) Implements E.NotifyClearComplete
+    Public Sub NotifyClearComplete(o As C.TestStateResult) Implements E.NotifyClearComplete
         Add(Tuple.Create(NameOf(E.NotifyClearComplete), o), o.State)
     End Sub
-    Public Sub F(o As C.TestMultiResult) Implements E.MultiStateChanged
+    Public Sub MultiStateChanged(o As C.TestMultiResult) Implements E.MultiStateChanged
         Add(o, o.State, o.Items.ToArray())
     End Sub
-    Public Sub G(o As C.SendMailResult) Implements E.SendMailComplete
+    Public Sub SendMailComplete(o As C.SendMailResult) Implements E.SendMailComplete
         Add(o, Nothing)
     End Sub
-    Public Sub H(o As C.SendMQTTResult) Implements E.SendMQTTComplete
+    Public Sub SendMQTTComplete(o As C.SendMQTTResult) Implements E.SendMQTTComplete
         Add(o, Nothing)
     End Sub
-    Public Sub I(o As C.SendVAlertResult) Implements E.SendVAlertComplete
+    Public Sub SendVAlertComplete(o As C.SendVAlertResult) Implements E.SendVAlertComplete
         Add(o, Nothing)
     End Sub
-    Public Sub J(o As C.TrackParams) Implements E.ServerPulse
+    Public Sub ServerPulse(o As C.TrackParams) Implements E.ServerPulse
         Add(o, Nothing)
     End Sub
 End Class
