@@ -639,7 +639,7 @@ Partial Friend Class MainWindow
             ' The base call must run first. The window handle only exists once the source has
             ' been initialised.
             MyBase.OnSourceInitialized(e)
-            Dim WinHelper As New WindowInteropHelper(CType(Me, Window))
+            Dim WinHelper As New WindowInteropHelper(Me)
             Dim Source As System.Windows.Interop.HwndSource
             Source = HwndSource.FromHwnd(WinHelper.Handle)
             ' From here on, HwndHandler sees this window's Win32 messages before WPF handles

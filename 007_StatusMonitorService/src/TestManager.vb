@@ -2524,10 +2524,10 @@ Friend Class TestManager
                             ReturnResult = m_State.FinalizeStandardResult(ActionItem, RequestID, True, TestRes)
 
                             'finalize standard result
-                            If (CType(ReturnResult, DataItems.StateResult).Result) Then
+                            If (ReturnResult.Result) Then
 
                                 'check if all requested items were cleared
-                                CType(ReturnResult, DataItems.StateResult).Result = AllExtSuperWereCleared(ClearFlags, ReturnResult.Item)
+                                ReturnResult.Result = AllExtSuperWereCleared(ClearFlags, ReturnResult.Item)
                                 ' This wakes only the worker slot currently holding this item's
                                 ' ID, which ends that worker's pre-test delay early.
                                 WakeWorkerThread(ItemID)
@@ -2555,7 +2555,7 @@ Friend Class TestManager
                 ReturnResult = New DataItems.TestStateResult(Of DataItems.TestServer)
             End If
 
-            CType(ReturnResult, StateResult).RequestID = RequestID
+            ReturnResult.RequestID = RequestID
 
         End Try
 
