@@ -172,7 +172,7 @@ Friend Class SetPasswordWindow
             Dim maxLength As Integer
 
             ' Caps input at the digit count of the largest port, for example "65535" gives 5.
-            maxLength = CStr(65535).Length
+            maxLength = CStr(PortRange.MAX_PORT).Length
             txtRemotePort.MaxLength = maxLength
 
             If Proxy Is Nothing Or SecureVals Is Nothing Then

@@ -156,7 +156,7 @@ Partial Class SettingsWindow
             chkShowWindowFail.IsChecked = RegSettings.GetBoolFromReg("ShowWindowOnFail", True)
 
             'set the maximum length of the port entry text boxes
-            Dim MaxPortLen As Integer = CStr(65535).Length
+            Dim MaxPortLen As Integer = CStr(StatusMonitor.Support.PortRange.MAX_PORT).Length
             txtUDPPort.MaxLength = MaxPortLen
             txtControlPort.MaxLength = MaxPortLen
             txtMailPort.MaxLength = MaxPortLen

@@ -689,7 +689,7 @@ Friend Class MQTTManager
                     ServerPort = CurrSettings.ServerPort
                 Else
                     'Auto pick the port based upon if secure connection or not
-                    ServerPort = If(CurrSettings.UseSecure, 8883, 1883)
+                    ServerPort = If(CurrSettings.UseSecure, MQTT_SECURE_PORT, MQTT_NORMAL_PORT)
                 End If
 
                 'Create the connection parameters

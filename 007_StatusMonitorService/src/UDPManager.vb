@@ -86,7 +86,7 @@ Friend Class UDPManager
    Public Event MonitorStatusRequested(sender As Object, e As RequestEventArgs)
 
    Private m_LocalIP As String = ""                                               ' IP address on which to open the UDP listen port
-   Private m_LocalPort As Integer = 4125                                          ' Port number on which to open the UDP listen port
+   Private m_LocalPort As Integer = CTRL_DEF_UDP_PORT                             ' Port number on which to open the UDP listen port
 
    Private m_Active As Boolean = False
    Private m_StopFlag As Boolean = False

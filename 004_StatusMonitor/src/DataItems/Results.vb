@@ -27,7 +27,7 @@ Namespace DataItems
         Public Property FileResult As Enums.ReadResults = Enums.ReadResults.Success
 
         'network states
-        Public Property UDPPort As Integer = 4125
+        Public Property UDPPort As Integer = CTRL_DEF_UDP_PORT
         Public Property UDPState As Enums.PortStates = Enums.PortStates.None
         Public Property HBPort As Integer = 4099
         Public Property HBState As Enums.PortStates = Enums.PortStates.None

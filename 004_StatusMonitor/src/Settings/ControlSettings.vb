@@ -57,13 +57,12 @@ Public Class ControlSettings
 
     ' *** Constructor(s)
     Public Sub New()
-        ' These defaults are repeated as last-resort fallbacks in Validate, so change both places
-        ' together.
-        Me.UDPPort = 4125
-        Me.TestDelay = 5
-        Me.DeviceTimeout = 5
-        Me.DelayThreshold = 120
-        Me.FailsBeforeNotify = 3
+        ' These defaults are also the last-resort fallbacks in Validate.
+        Me.UDPPort = CTRL_DEF_UDP_PORT
+        Me.TestDelay = CTRL_DEF_TEST_DELAY
+        Me.DeviceTimeout = CTRL_DEF_DEVICE_TIMEOUT
+        Me.DelayThreshold = CTRL_DEF_DELAY_THRESHOLD
+        Me.FailsBeforeNotify = CTRL_DEF_FAILS_BEFORE_NOTIFY
     End Sub
 
     ' *** Interfaces
@@ -112,29 +111,29 @@ Public Class ControlSettings
         Try
             If Not StatusMonitor.Support.PortRange.ValidNormPort(Me.UDPPort) Then
                 Me.UDPPort = [params].Ctrl_DefUDPPort
-                ' A zero server default is treated as unset, so the constructor value 4125 is used
+                ' A zero server default is treated as unset, so the constructor's default is used
                 ' instead.
-                If Me.UDPPort = 0 Then Me.UDPPort = 4125
+                If Me.UDPPort = 0 Then Me.UDPPort = CTRL_DEF_UDP_PORT
 
             End If
             If Not [params].ValidCtrlTestDelay(Me.TestDelay) Then
                 Me.TestDelay = [params].Ctrl_DefTestDelay
-                If Me.TestDelay = 0 Then Me.TestDelay = 5
+                If Me.TestDelay = 0 Then Me.TestDelay = CTRL_DEF_TEST_DELAY
 
             End If
             If Not [params].ValidCtrlDeviceTimeout(Me.DeviceTimeout) Then
                 Me.DeviceTimeout = [params].Ctrl_DefDeviceTimeout
-                If Me.DeviceTimeout = 0 Then Me.DeviceTimeout = 5
+                If Me.DeviceTimeout = 0 Then Me.DeviceTimeout = CTRL_DEF_DEVICE_TIMEOUT
 
             End If
             If Not [params].ValidCtrlDelayThreshold(Me.DelayThreshold) Then
                 Me.DelayThreshold = [params].Ctrl_DefDelayThreshold
-                If Me.DelayThreshold = 0 Then Me.DelayThreshold = 120
+                If Me.DelayThreshold = 0 Then Me.DelayThreshold = CTRL_DEF_DELAY_THRESHOLD
 
             End If
             If Not [params].ValidCtrlFailsBeforeNotify(Me.FailsBeforeNotify) Then
                 Me.FailsBeforeNotify = [params].Ctrl_DefFailsBeforeNotify
-                If Me.FailsBeforeNotify = 0 Then Me.FailsBeforeNotify = 3
+                If Me.FailsBeforeNotify = 0 Then Me.FailsBeforeNotify = CTRL_DEF_FAILS_BEFORE_NOTIFY
 
             End If
         Catch ex As Exception

@@ -7,7 +7,7 @@ Namespace Settings
     ''' </summary>
     Public Class FirePanelSettings : Inherits EventArgs : Implements ICloneable
 
-        Public Property SendInterval() As Integer = 10
+        Public Property SendInterval() As Integer = FIRE_PANEL_DEF_INTERVAL
 
         Public Property DeviceTimeout() As Integer = 5
 
@@ -65,7 +65,7 @@ Namespace Settings
                 ' used, matching the property initializers.
                 If Not params.ValidFirePanelInterval(SendInterval) Then
                     SendInterval = params.FirePanel_DefInterval
-                    If SendInterval = 0 Then SendInterval = 10
+                    If SendInterval = 0 Then SendInterval = FIRE_PANEL_DEF_INTERVAL
                 End If
 
                 If Not params.ValidCtrlDeviceTimeout(DeviceTimeout) Then

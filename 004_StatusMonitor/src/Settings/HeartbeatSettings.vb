@@ -12,11 +12,11 @@ Namespace Settings
 
         Public Property PingFallback() As Boolean = True
 
-        Public Property ControlPort As Integer = 4099
+        Public Property ControlPort As Integer = HB_DEF_CTRL_PORT
 
-        Public Property SendInterval As Integer = 10
+        Public Property SendInterval As Integer = HB_DEF_SEND_INTERVAL
 
-        Public Property FailThreshold As Integer = 2
+        Public Property FailThreshold As Integer = HB_DEF_FAIL_THRESHOLD
 
         'Properties / Methods
 
@@ -112,17 +112,17 @@ Namespace Settings
                     ' zero, the built-in value is used: 4099, then 10 and 2 below, matching the
                     ' initializers.
                     Me.ControlPort = params.HB_DefCtrlPort
-                    If Me.ControlPort = 0 Then Me.ControlPort = 4099
+                    If Me.ControlPort = 0 Then Me.ControlPort = HB_DEF_CTRL_PORT
                 End If
 
                 If Not params.ValidHBSendInterval(Me.SendInterval) Then
                     Me.SendInterval = params.HB_DefSendInterval
-                    If Me.SendInterval = 0 Then Me.SendInterval = 10
+                    If Me.SendInterval = 0 Then Me.SendInterval = HB_DEF_SEND_INTERVAL
                 End If
 
                 If Not params.ValidHBFailThreshold(Me.FailThreshold) Then
                     Me.FailThreshold = params.HB_DefFailThreshold
-                    If Me.FailThreshold = 0 Then Me.FailThreshold = 2
+                    If Me.FailThreshold = 0 Then Me.FailThreshold = HB_DEF_FAIL_THRESHOLD
                 End If
 
             Catch ex As Exception

@@ -51,7 +51,7 @@ Namespace Settings
         Public Sub New()
             ' 1883 is the standard unencrypted MQTT port. It replaces the 0 from the property
             ' initializer.
-            Me.ServerPort = 1883
+            Me.ServerPort = MQTT_NORMAL_PORT
         End Sub
 
         'Methods
@@ -233,7 +233,7 @@ Namespace Settings
                     ' used: the standard MQTT TLS and plain ports.
                     If Me.ServerPort = 0 Then
                         '   The new default port is missing
-                        Me.ServerPort = If(Me.UseSecure, 8883, 1883)
+                        Me.ServerPort = If(Me.UseSecure, MQTT_SECURE_PORT, MQTT_NORMAL_PORT)
                     End If
                 End If
 

@@ -206,8 +206,8 @@ Public Class MailSettings
         Me.ToAddressList = ""
         Me.Domain = ""
         Me.Host = ""
-        Me.Port = 25
-        Me.ServerTimeout = 60
+        Me.Port = MAIL_DEF_PORT
+        Me.ServerTimeout = MAIL_DEF_SERVER_TIMEOUT
         Me.UseSSL = False
         Me.SecureType = Enums.SecureMailTypes.STARTTLS
         Me.IgnoreCerts = False
@@ -216,7 +216,7 @@ Public Class MailSettings
         Me.Passwd = ""
         Me.UseCurrentPasswd = False
         Me.BufferMultiple = True
-        Me.BufferTimeout = 300
+        Me.BufferTimeout = MAIL_DEF_BUFFER_TIMEOUT
         Me.MailMode = Enums.MailModes.UseTime
         Me.SendNormal = False
         Me.InitMsg = False
@@ -451,7 +451,7 @@ Public Class MailSettings
                 Case Enums.SecureMailTypes.STARTTLS
                     ' STARTTLS on port 25 leaves UseSSL False; on any other port it sets UseSSL
                     ' True.
-                    Me.UseSSL = If(Me.Port = 25, False, True)
+                    Me.UseSSL = If(Me.Port = MAIL_DEF_PORT, False, True)
                 Case Else
                     Me.UseSSL = True
             End Select
@@ -553,15 +553,15 @@ Public Class MailSettings
             ' ValidNormPort.
             If Not StatusMonitor.Support.PortRange.ValidFullPort(Me.Port) Then
                 Me.Port = [params].Mail_DefPort
-                If Me.Port = 0 Then Me.Port = 25
+                If Me.Port = 0 Then Me.Port = MAIL_DEF_PORT
             End If
             If Not [params].ValidMailServerTimeout(Me.ServerTimeout) Then
                 Me.ServerTimeout = [params].Mail_DefServerTimeout
-                If Me.ServerTimeout = 0 Then Me.ServerTimeout = 60
+                If Me.ServerTimeout = 0 Then Me.ServerTimeout = MAIL_DEF_SERVER_TIMEOUT
             End If
             If Not [params].ValidMailBufferTimeout(Me.BufferTimeout) Then
                 Me.BufferTimeout = [params].Mail_DefBufferTimeout
-                If Me.BufferTimeout = 0 Then Me.BufferTimeout = 300
+                If Me.BufferTimeout = 0 Then Me.BufferTimeout = MAIL_DEF_BUFFER_TIMEOUT
             End If
             ' An enum field can hold any integer. An undefined value falls back to the server
             ' default, and then to UseTime if that default is also undefined.

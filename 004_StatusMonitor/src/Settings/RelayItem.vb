@@ -46,7 +46,7 @@ Public Class RelayItem
     Public Sub New()
         MyBase.New()
         Me.IPAddr = ""
-        Me.Port = 4099
+        Me.Port = RELAY_DEF_PORT
         Me.RelayNum = 0
     End Sub
 
@@ -88,7 +88,7 @@ Public Class RelayItem
             ' not checked here.
             If Not StatusMonitor.Support.PortRange.ValidNormPort(Me.Port) Then
                 Me.Port = [params].Relay_DefPort
-                If Me.Port = 0 Then Me.Port = 4099
+                If Me.Port = 0 Then Me.Port = RELAY_DEF_PORT
             End If
             ' Negative relay numbers become 0. No upper limit is applied here.
             If Me.RelayNum < 0 Then Me.RelayNum = 0

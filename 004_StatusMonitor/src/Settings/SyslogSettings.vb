@@ -20,7 +20,7 @@ Public Class SyslogSettings
 	Public Sub New()
 		Me.LogLevel = Enums.LogLevels.All
 		Me.InitMsg = True
-		Me.StatusTime = 60
+		Me.StatusTime = SYSLOG_DEF_STATUS_TIME
 		Me.m_Addrs = New List(Of SyslogAddress)
 	End Sub
 

@@ -22,9 +22,9 @@ Public Class VAlertSettings
 		Me.InitMsg = False
 		Me.ServerName = ""
 		Me.Token = ""
-		Me.SendTimeout = 10
-		Me.BufferTimeout = 60
-		Me.BufferLimit = 10
+		Me.SendTimeout = VALERT_DEF_SEND_TIMEOUT
+		Me.BufferTimeout = VALERT_DEF_BUFFER_TIMEOUT
+		Me.BufferLimit = VALERT_DEF_BUFFER_LIMIT
 		Try
 			Me.m_Channels = New List(Of String)
 		Catch ex As Exception
@@ -140,19 +140,19 @@ Public Class VAlertSettings
 				Me.SendTimeout = params.VAlert_DefSendTimeout
 				' A zero server default falls back to the constructor value; the fallback is not
 				' rechecked against the valid range.
-				If (Me.SendTimeout = 0) Then Me.SendTimeout = 10
+				If (Me.SendTimeout = 0) Then Me.SendTimeout = VALERT_DEF_SEND_TIMEOUT
 			End If
 
 			'If Buffer Timeout value was not declared, set default
 			If (params.ValidVAlertBufferTimeout(Me.BufferTimeout) = False) Then
 				Me.BufferTimeout = params.VAlert_DefBufferTimeout
-				If (Me.BufferTimeout = 0) Then Me.BufferTimeout = 60
+				If (Me.BufferTimeout = 0) Then Me.BufferTimeout = VALERT_DEF_BUFFER_TIMEOUT
 			End If
 
 			'If Buffer Limit value was not declared, set default
 			If (params.ValidVAlertBufferLimit(Me.BufferLimit) = False) Then
 				Me.BufferLimit = params.VAlert_DefBufferLimit
-				If (Me.BufferLimit = 0) Then Me.BufferLimit = 10
+				If (Me.BufferLimit = 0) Then Me.BufferLimit = VALERT_DEF_BUFFER_LIMIT
 			End If
 		Catch ex As Exception
 			Trace.WriteLine(ex.ToString)
