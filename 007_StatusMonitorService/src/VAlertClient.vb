@@ -416,14 +416,14 @@ Class VAlertClient
     End Sub
     Private Sub SetComplete()
         Try
+            ' Cleared before the signal, so a caller that wakes and starts the next send finds
+            ' this one ended, and a failing Set still lets the next StartSendMsg run.
+            Me.m_Active = False
             If Me.DoneSignal IsNot Nothing Then
                 Me.DoneSignal.Set()
             End If
         Catch ex As Exception
             Trace.WriteLine(ex.ToString())
-        Finally
-            ' Cleared in Finally so a failing Set still lets the next StartSendMsg run.
-            Me.m_Active = False
         End Try
     End Sub
     Private Function ValidateCertificate(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
